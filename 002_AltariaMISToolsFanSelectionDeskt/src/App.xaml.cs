@@ -1,0 +1,23 @@
+using System.Windows;
+using System.Windows.Threading;
+
+namespace Altaria.MIS.Tools.FanSelection.DesktopApp {
+    /// <summary>
+    /// Interaction logic for App.xaml
+    /// </summary>
+    public partial class App : Application {
+        /// <summary>
+        /// Every exception that reaches the UI dispatcher is marked handled. The application keeps
+        /// running, and nothing is shown or logged.
+        /// </summary>
+        protected override void OnStartup(StartupEventArgs e) {
+            base.OnStartup(e);
+            DispatcherUnhandledException += OnDispatcherUnhandledException;
+        }
+
+        // ReSharper disable once UnusedParameter.Local
+        private void OnDispatcherUnhandledException(object sender, DispatcherUnhandledExceptionEventArgs e) {
+            e.Handled = true;
+        }
+    }
+}
