@@ -5,7 +5,7 @@ namespace Altaria.MIS.Tools.FanSelection.DesktopApp {
     /// <summary>
     /// Interaction logic for App.xaml
     /// </summary>
-    public partial class App : Application {
+    public partial class App : System.Windows.Application {
         /// <summary>
         /// Every exception that reaches the UI dispatcher is marked handled. The application keeps
         /// running, and nothing is shown or logged.

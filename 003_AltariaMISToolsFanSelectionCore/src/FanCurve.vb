@@ -104,6 +104,10 @@ Public Class FanCurve
         End Get
     End Property
 
+    Public Sub New()
+        Points = New List(Of FanCurvePoint)()
+    End Sub
+
     Public Sub New(name As String, points As IEnumerable(Of FanCurvePoint))
         Me.Name = name
         ' The points are copied into a new list, so later changes to the passed sequence do

@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.Linq;
-using Altaria.MIS.Tools.FanSelection.Application;
+using Altaria.MIS.Tools.FanSelection.Core;
 using Altaria.MIS.Tools.FanSelection.DesktopApp.Modules.Shared;
 using Altaria.MIS.Tools.SelectionTools.FEI.Contracts;
 using Altaria.MIS.Tools.SelectionTools.FEI.Core;

@@ -8,7 +8,7 @@ using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
 using System.Linq;
-using Altaria.MIS.Tools.FanSelection.Application;
+using Altaria.MIS.Tools.FanSelection.Core;
 
 namespace Altaria.MIS.Tools.FanSelection.DesktopApp.Modules.Shared
 {

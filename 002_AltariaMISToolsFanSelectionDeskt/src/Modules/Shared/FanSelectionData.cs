@@ -1,6 +1,6 @@
 using System.Runtime.Serialization;
 
-using Altaria.MIS.Tools.FanSelection.Application;
+using Altaria.MIS.Tools.FanSelection.Core;
 
 namespace Altaria.MIS.Tools.FanSelection.DesktopApp.Modules.Shared
 {
