@@ -6,14 +6,14 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core.Shared
 {
     internal static class Db
     {
-        private const string Directory = @"Data\DB";
+        private const string Directory = @"Data/DB";
 
         private static readonly string DataDirectoryPath;
 
         static Db()
         {
             // Location can be empty for some load contexts. An empty base path then resolves
-            // Data\DB against the current directory.
+            // Data/DB against the current directory.
             var baseDirectory = Path.GetDirectoryName(typeof(Db).Assembly.Location) ?? "";
             DataDirectoryPath = Path.Combine(baseDirectory, Directory);
 
