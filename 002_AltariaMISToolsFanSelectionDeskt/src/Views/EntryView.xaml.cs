@@ -11,6 +11,8 @@ namespace Altaria.MIS.Tools.FanSelection.DesktopApp.Views {
     /// </summary>
     public partial class EntryView {
         public EntryView() {
+            // Set before InitializeComponent, at whose end OnInitialized runs and wires the handlers.
+            DataContext = new EntryViewModel();
             InitializeComponent();
         }
 

@@ -6,7 +6,7 @@ namespace Altaria.MIS.Tools.FanSelection.DesktopApp.Views {
     /// </summary>
     public partial class ShellView : MetroWindow {
         /// <summary>
-        /// A MetroWindow with an empty grid.
+        /// A MetroWindow that shows the entry screen.
         /// </summary>
         public ShellView() {
             InitializeComponent();
