@@ -13,7 +13,7 @@ namespace Altaria.MIS.Tools.FanSelection.Tests
     /// </summary>
     public class EntryViewModelTests
     {
-        private static async Task<EntryViewModel> RunAsync(string fanType = "ELPF", string model = "Select", double width = 100)
+        internal static async Task<EntryViewModel> RunAsync(string fanType = "ELPF", string model = "Select", double width = 100)
         {
             var viewModel = new EntryViewModel();
             await viewModel.Load();

@@ -56,7 +56,7 @@ namespace Altaria.MIS.Tools.FanSelection.DesktopApp.Modules.Report
                         templateName: SharedTemplateNames.SelectionFanNotes
                         , data: data// passing the entire class instead of DesignSpec so we can conditionally display the AMCA note
                         , sectionContinuous: true );
-                // The notes' first table is blanked when the fan carries the mark; the notes must
+                // The notes' first table is kept only when the fan carries the mark; the notes must
                 // be built from the full data first so the template can read IncludeFEINote.
                 KeepOrRemoveTable(notesTemplateDoc, data.HasAMCAMark, tableNumber: 1);
 
