@@ -320,8 +320,7 @@ Partial Public Class Fan
         ElseIf Trim(FanType) = "Optiline HE" Then
             Call Soundcalc7(Driveleter, NCK, FanType, SRef, SI_Outlet, SI_Inlet, Dia2, Fan_Size, Fan_Quantity)
         End If
-        ' InletSound must be exactly "YES". Optiline HE inlet sound uses the same routine as
-        ' ELPF.
+        ' InletSound must be exactly "YES". Optiline HE inlet sound reads its own table.
         If InletSound = "YES" Then
             If Trim(FanType) = "ELPF" Then
                 If Trim(FanType) = "ELPF" Then
@@ -332,7 +331,7 @@ Partial Public Class Fan
             ElseIf Trim(FanType) = "QF" Then
                 Call Soundcalc6(Driveleter, NCK, FanType, SRef, SI_Outlet, SI_Inlet, Dia2, Fan_Size, Fan_Quantity)
             ElseIf Trim(FanType) = "Optiline HE" Then
-                Call Soundcalc5(Driveleter, NCK, FanType, SRef, SI_Outlet, SI_Inlet, Dia2, Fan_Size, Fan_Quantity)
+                Call Soundcalc8(Driveleter, NCK, FanType, SRef, SI_Outlet, SI_Inlet, Dia2, Fan_Size, Fan_Quantity)
             End If
         End If
     End Sub

@@ -95,9 +95,9 @@ Public Class StallValidator
         Dim record As StallRecord = GetReferenceData().FirstOrDefault(Function(x) x.ModelType = fanModel AndAlso x.FanSize.Equals(fanSize))
 
         ' False here also reads as "not stalled". Further down, a fanQty or fanWheelWidth of 0
-        ' makes the stall pressure infinite, so any finite tsp returns True. Worked example: ELPF
+        ' makes the stall pressure infinite, so any finite tsp returns False. Worked example: ELPF
         ' 300 (3.562 at 9600) with totalCfm 19200 over 2 fans at width 100 gives a stall pressure
-        ' of 3.562, so a tsp of 3.0 returns True.
+        ' of 3.562, so a tsp of 4.0 returns True and a tsp of 3.0 returns False.
         If record Is Nothing Then
             ' No stall value - this model type/fan size combination is not supported
             Return False
@@ -113,9 +113,9 @@ Public Class StallValidator
         Dim stallStaticPressure As Double = record.StaticPressure * ((y1 / y2) ^ 2)
 
         ' Step 4: Compare stall pressure with Tsp
-        ' If Tsp < SP_s, unit will stall - return True
-        ' If Tsp >= SP_s, unit will not stall - return False
-        Return tsp < stallStaticPressure
+        ' If Tsp > SP_s, unit will stall - return True
+        ' If Tsp <= SP_s, unit will not stall - return False
+        Return tsp > stallStaticPressure
     End Function
 
 End Class

@@ -92,18 +92,32 @@ Public Class FanTests
     End Sub
 
     <Fact>
+    Public Sub OptilineHeInletSoundReadsItsOwnTable()
+        Dim fan As New Fan()
+        Dim info = RunFan(fan, "Optiline HE", "365")
+        Dim rpm = CSng(info(0, 3))
+        Dim outlet(7) As Object, inlet(7) As Object, ownInlet(7) As Object, elpfInlet(7) As Object
+
+        fan.SoundCalc("C", "YES", rpm, "Optiline HE", 0, outlet, inlet, 36.5, 365, 36.5, 36.5, 36.5, 1)
+        fan.Soundcalc8("C", rpm, "Optiline HE", 0, outlet, ownInlet, 36.5, 365, 1)
+        fan.Soundcalc5("C", rpm, "Optiline HE", 0, outlet, elpfInlet, 36.5, 365, 1)
+
+        Assert.Equal(ownInlet, inlet)
+        Assert.NotEqual(elpfInlet, inlet)
+    End Sub
+
+    <Fact>
     Public Sub TheOtherSoundRoutinesReadTheirTables()
         Dim fan As New Fan()
         Dim info = RunFan(fan, "ELPF", "365")
         Dim rpm = CSng(info(0, 3))
-        Dim outlet(7) As Object, inlet(7) As Object, elpfInlet(7) As Object, optilineInlet(7) As Object
+        Dim outlet(7) As Object, inlet(7) As Object, elpfInlet(7) As Object
 
         ' Rating ELPF 365 set its diameters; Ref 11 is its curve and its rows in the SOUND table.
         fan.Soundcalc1("C", rpm, "ELPF", 11, outlet, inlet, 36.5, 365, 1)
         fan.Soundcalc3("C", rpm, "ELPF", 11, outlet, elpfInlet, 36.5, 365, 1)
-        fan.Soundcalc8("C", rpm, "Optiline HE", 0, outlet, optilineInlet, 36.5, 365, 1)
 
-        For Each band In outlet.Concat(elpfInlet).Concat(optilineInlet)
+        For Each band In outlet.Concat(elpfInlet)
             Assert.InRange(CDbl(band), 60, 110)
         Next
     End Sub

@@ -65,8 +65,8 @@ namespace Altaria.MIS.Tools.FanSelection.Tests
                 Assert.InRange(row.BareFanEnergyIndex.Value, 0.5, 2);
             }
 
-            var rated = await RunAsync(model: "365");
-            Assert.Equal(365, Assert.Single(rated.Results).Size);
+            var rated = await RunAsync(model: "300");
+            Assert.Equal(300, Assert.Single(rated.Results).Size);
         }
 
         [Fact]
