@@ -183,7 +183,7 @@ Partial Public Class Fan
 
         Dim a13, a03 As Single
         a13 = (sx1 * SY1 / 6 - sxy) / (sx1 ^ 2 / 6 - sx2)
-        a03 = slop0 - a13 * slope1
+        a03 = SY1 / 6 - a13 * slope1
         SPL3(J) = x7(J) * a13 + a03
 
         ' Index 0 holds the first level at x = 0, so targets below x7(1) take that level.

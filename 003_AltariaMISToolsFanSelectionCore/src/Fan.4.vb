@@ -163,7 +163,7 @@ Partial Public Class Fan
 			M = NPA(Q) * SPPTA(Q) + M
 		Next Q
 		C2 = ((MWS * NWS / 6 - M) / ((MWS ^ 2 / 6) - DB))
-		R1 = JUNK2 - C2 * WS_band3
+		R1 = NWS / 6 - C2 * WS_band3
 		SPPTA(L) = NPA(L) * C2 + R1
 
 		'Estimate the Noise Data of the Fan at the Design RPM for inputs into extrapolation and interpolation.

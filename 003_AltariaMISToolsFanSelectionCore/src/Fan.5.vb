@@ -169,7 +169,7 @@ Partial Public Class Fan
             X4 = SPLdi(Z) * SPLL(Z) + X4
         Next
         a = (X1 * X2 / 6 - X4) / (X1 ^ 2 / 6 - X3)
-        B = X2M - a * X1M
+        B = X2 / 6 - a * X1M
         SPLL(X) = (SPLdi(X) * a) + B
 
         SPLdi(0) = 0

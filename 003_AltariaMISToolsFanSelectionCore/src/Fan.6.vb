@@ -187,7 +187,7 @@ Partial Public Class Fan
 
         A11 = (DR * DR1 / 6 - DR3) / ((DR ^ 2) / 6 - DR2)
 
-        AMA = SEA - A11 * SE
+        AMA = DR1 / 6 - A11 * SE
 
         mr12(K) = md(K) * A11 + AMA
 

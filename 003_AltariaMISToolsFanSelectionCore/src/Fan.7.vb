@@ -199,7 +199,7 @@ Partial Public Class Fan
             spaq_mul_Rx = spaq_mul_Rx + FPSX(x) * FQPS(x)
         Next
         slope_FPSx = (SWL_Sum * spaq_sum / 6 - spaq_mul_Rx) / (SWL_Sum ^ 2 / 6 - Rx_square_Sum)
-        constant1 = Rx_mean - slope_FPSx * spaq_mean
+        constant1 = spaq_sum / 6 - slope_FPSx * spaq_mean
 
         FQPS(m) = slope_FPSx * FPSX(m) + constant1
 

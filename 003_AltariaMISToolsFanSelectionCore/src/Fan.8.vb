@@ -205,7 +205,7 @@ Partial Public Class Fan
 
         ' Reuses the x sums B12 and B21 from the first fit.
         A2 = (B12 * B22 / 6 - B11) / (B12 ^ 2 / 6 - B21)
-        B3 = Y2 - A2 * X2
+        B3 = B22 / 6 - A2 * X2
         BladeLF(IOct) = A2 * Y1(IOct) + B3
 
         ' Anchors the axis at zero with the first band's levels, so the lowest band still has a

@@ -72,8 +72,8 @@ Partial Public Class Fan
         Loop
 
         ' Keeps whichever tested speed is nearer to Nc; with tested speeds 800 and 1000 and Nc
-        ' 950, 1000 is kept because 150 is not below 50.
-        If Nc - LocalCFM < RPMNU - Nc Then RPMNU = LocalCFM
+        ' 950, 1000 is kept because 150 is not below 50. With none below Nc the lowest is kept.
+        If Nc - LocalCFM < RPMNU - Nc AndAlso LocalCFM > 0 Then RPMNU = LocalCFM
         ' Pressure scales with speed squared and diameter squared, so Px is moved onto the tested
         ' speed and reference diameter before the pressure rows are searched.
         Px = Px * (RPMNU / Nc) ^ 2 * (RefDia3 / DIA) ^ 2
@@ -182,7 +182,7 @@ Partial Public Class Fan
             Y12 = HF1(XQ) * PWLA(XQ) + Y12
         Next XQ
         A2 = ((Y1 * Y2 / 6) - Y12) / ((Y1 ^ 2 / 6) - Y22)
-        B2 = YM - (A2 * X2)
+        B2 = Y2 / 6 - (A2 * X2)
         PWLA(II) = (HF1(II) * A2) + B2
         ' Point 0 anchors x = 0 at the first band's level, so targets below the first measured
         ' point are held flat.
@@ -347,8 +347,8 @@ Partial Public Class Fan
 
                     ' A speed above the Class III limit skips the fan through Skipper.
                     If Nc <= Classi_rpm Then
-                        GC2 = "2"
-                        RPMG = Classii_rpm
+                        GC2 = "1"
+                        RPMG = Classi_rpm
                     ElseIf Nc <= Classii_rpm Then
                         GC2 = "2"
                         RPMG = Classii_rpm

@@ -111,8 +111,8 @@ Partial Public Class Fan
                 ' stops any output.
                 If Not (PWV > 105 Or PWV < 50) Then
                     If Nc <= RC1 Then
-                        FanSpeedClass = "2"
-                        FanSpeedLimit = RC2
+                        FanSpeedClass = "1"
+                        FanSpeedLimit = RC1
                     ElseIf Nc <= RC2 Then
                         FanSpeedClass = "2"
                         FanSpeedLimit = RC2

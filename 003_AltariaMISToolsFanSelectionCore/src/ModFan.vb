@@ -83,7 +83,7 @@ Module ModFan
         Next J
 
         ' With G(ARRCTR-2) at zero, the back substitution on the last row reduces to R/F.
-        E(1) = 0 : G(ARRCTR - 2) = 0
+        E(0) = 0 : G(ARRCTR - 2) = 0
         ' Pressure and power share E, F and G, so the matrix is eliminated once and applied to
         ' both right-hand sides.
         For J = 1 To ARRCTR - 1
@@ -233,7 +233,7 @@ Crazyv:
             RH(J - 1) = tpl + tpr
         Next J
 
-        E(1) = 0 : G(ARRCTR - 2) = 0
+        E(0) = 0 : G(ARRCTR - 2) = 0
 
         For J = 1 To ARRCTR - 1
             E(J) = E(J) / F(J - 1)

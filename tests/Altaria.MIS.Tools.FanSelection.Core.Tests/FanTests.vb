@@ -42,6 +42,9 @@ Public Class FanTests
         For column = 0 To 11
             Assert.Equal(selected(listed, column), rated(0, column))
         Next
+        ' It turns under its Class I limit of 1300 rpm, so it is class 1 with that limit.
+        Assert.Equal("1", CStr(rated(0, 4)))
+        Assert.Equal(1300, CDbl(rated(0, 5)))
         Assert.Empty(ListedRows(RunFan(New Fan(), "ELPF", "366")))
     End Sub
 
@@ -54,6 +57,24 @@ Public Class FanTests
         For Each i In rows
             Assert.Equal(1775, CDbl(info(i, 3)))
             Assert.InRange(CDbl(info(i, 10)), 50, 105)
+        Next
+    End Sub
+
+    <Theory>
+    <InlineData("Belt drive", 2)>
+    <InlineData("Direct drive - 1775RPM", 3)>
+    Public Sub TheCurveFitMeetsTheSplineEquationAtEveryRatedPoint(speed As String, pressure As Single)
+        RunFan(New Fan(), "ELPF", "300", speed, pressure)
+        ' AN(k - 1) and ANH(k - 1) are the second derivatives at point k; both end points have none.
+        Dim second = Function(values As Double(), k As Integer) If(k = 0 OrElse k = ModFan.ARRCTR, 0, values(k - 1))
+        Dim x = ModFan.X
+        For Each curve In {(ModFan.FX, ModFan.AN), (ModFan.GX, ModFan.ANH)}
+            For k = 1 To ModFan.ARRCTR - 1
+                Dim left = (x(k) - x(k - 1)) * second(curve.Item2, k - 1) + 2 * (x(k + 1) - x(k - 1)) * second(curve.Item2, k) +
+                    (x(k + 1) - x(k)) * second(curve.Item2, k + 1)
+                Dim right = 6 / (x(k + 1) - x(k)) * (curve.Item1(k + 1) - curve.Item1(k)) + 6 / (x(k) - x(k - 1)) * (curve.Item1(k - 1) - curve.Item1(k))
+                Assert.Equal(right, left, 0.000000001)
+            Next
         Next
     End Sub
 
@@ -104,6 +125,28 @@ Public Class FanTests
 
         Assert.Equal(ownInlet, inlet)
         Assert.NotEqual(elpfInlet, inlet)
+        ' Below half its lowest tested speed of 500 rpm, size 365 is read at 500 rpm.
+        fan.Soundcalc8("C", 200, "Optiline HE", 0, outlet, ownInlet, 36.5, 365, 1)
+        Assert.All(ownInlet, Sub(band) Assert.NotNull(band))
+    End Sub
+
+    <Theory>
+    <InlineData("Soundcalc1", "ELPF", 525, 63)>
+    <InlineData("Soundcalc2", "ELPF", 1275, 81)>
+    <InlineData("Soundcalc3", "ELPF", 1275, 81)>
+    <InlineData("Soundcalc4", "QF", 1275, 79)>
+    <InlineData("Soundcalc6", "QF", 1275, 77)>
+    <InlineData("Soundcalc7", "Optiline HE", 1275, 80)>
+    <InlineData("Soundcalc8", "Optiline HE", 1275, 78)>
+    Public Sub TheTopBandExtendsEachPressureRowByItsOwnFit(routine As String, fanType As String, speed As Single, topBand As Integer)
+        Dim fan As New Fan()
+        RunFan(fan, "ELPF", "365")
+        Dim outlet(7) As Object, inlet(7) As Object
+
+        ' Below the tested speed it reads, the top band lies past the last measured point of both rows.
+        CallByName(fan, routine, CallType.Method, "C", speed, fanType, 11, outlet, inlet, 36.5, 365, 1)
+
+        Assert.Equal(topBand, CInt(If(outlet(7), inlet(7))))
     End Sub
 
     <Fact>

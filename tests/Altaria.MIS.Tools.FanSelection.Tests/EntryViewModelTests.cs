@@ -53,7 +53,7 @@ namespace Altaria.MIS.Tools.FanSelection.Tests
             foreach (var row in viewModel.Results)
             {
                 Assert.InRange(row.Rpm, 1, row.MaxRpm);
-                Assert.Contains(row.Class, new[] { 2d, 3d });
+                Assert.Contains(row.Class, new[] { 1d, 2d, 3d });
                 Assert.True(row.BrakeHp > 0);
                 Assert.InRange(row.StaticEfficiency, 40, 85);
                 var bands = new[] { row.OutletSound, row.InletSound }
