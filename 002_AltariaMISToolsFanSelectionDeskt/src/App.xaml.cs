@@ -7,8 +7,8 @@ namespace Altaria.MIS.Tools.FanSelection.DesktopApp {
     /// </summary>
     public partial class App : System.Windows.Application {
         /// <summary>
-        /// Every exception that reaches the UI dispatcher is marked handled. The application keeps
-        /// running, and nothing is shown or logged.
+        /// Every exception that reaches the UI dispatcher is shown to the user and marked handled,
+        /// so the application keeps running.
         /// </summary>
         protected override void OnStartup(StartupEventArgs e) {
             base.OnStartup(e);
@@ -17,6 +17,7 @@ namespace Altaria.MIS.Tools.FanSelection.DesktopApp {
 
         // ReSharper disable once UnusedParameter.Local
         private void OnDispatcherUnhandledException(object sender, DispatcherUnhandledExceptionEventArgs e) {
+            MessageBox.Show(e.Exception.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
             e.Handled = true;
         }
     }

@@ -142,7 +142,17 @@ namespace Altaria.MIS.Tools.FanSelection.Tests
             viewModel.MinimumFanEnergyIndex = best;
 
             Assert.All(viewModel.Results, row => Assert.Equal(row.FanEnergyIndex >= best, row.IsFanEnergyGreaterThanMinimum));
-            Assert.Contains(viewModel.Results, row => !row.IsFanEnergyGreaterThanMinimum);
+            var failing = viewModel.Results.First(row => !row.IsFanEnergyGreaterThanMinimum);
+
+            // With no motor picked yet the index is empty, which passes, and the view is told so.
+            bool? shown = null;
+            failing.PropertyChanged += (_, e) =>
+            {
+                if (e.PropertyName == nameof(failing.IsFanEnergyGreaterThanMinimum)) shown = failing.IsFanEnergyGreaterThanMinimum;
+            };
+            viewModel.SelectedMotorWiring = viewModel.MotorWiringOptions.Single(x => x.Id == MotorWiringCode.FanReferenceWithMotor);
+            Assert.Null(failing.FanEnergyIndex);
+            Assert.True(shown);
         }
 
         [Fact]
@@ -165,6 +175,7 @@ namespace Altaria.MIS.Tools.FanSelection.Tests
             Assert.False(viewModel.IsBusy);
 
             viewModel.SelectedFanResult = viewModel.Results[0];
+            viewModel.ProjectNumber = "P-100";
             var output = new StringWriter();
             var console = Console.Out;
             Console.SetOut(output);

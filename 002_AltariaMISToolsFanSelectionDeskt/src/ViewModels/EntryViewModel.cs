@@ -817,9 +817,16 @@ namespace Altaria.MIS.Tools.FanSelection.DesktopApp.ViewModels
                 // context, so Results, an ObservableCollection bound to the grid, is filled after
                 // the call returns.
                 IsBusy = true;
-                var selected = await Task.Run(() => fanSelector.Select(inputs));
-                // Only cleared on success. An exception thrown by Select leaves IsBusy set.
-                IsBusy = false;
+                IEnumerable<FanSelectionResult> selected;
+                try
+                {
+                    selected = await Task.Run(() => fanSelector.Select(inputs));
+                }
+                finally
+                {
+                    // Also cleared when Select throws, so a later run or print is not blocked.
+                    IsBusy = false;
+                }
                 Results.AddRange(Convert(selected));
             }
         }
@@ -976,7 +983,7 @@ namespace Altaria.MIS.Tools.FanSelection.DesktopApp.ViewModels
                 var header = new UnitHeaderData
                 {
                     JobName = ProjectName,
-                    JobNumber = System.Convert.ToInt32(ProjectNumber),
+                    JobNumber = ProjectNumber,
                     UnitTag = UnitTag,
                     Date = DateTime.Now
                 };

@@ -472,6 +472,7 @@ namespace Altaria.MIS.Tools.FanSelection.DesktopApp.ViewModels
             if (feiValue == null)
             {
                 FanEnergyIndex = default;
+                RaisePropertyChanged(nameof(IsFanEnergyGreaterThanMinimum));
                 return;
             }
 

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Drawing;
+using System.Globalization;
 using System.Runtime.Serialization;
 
 namespace Altaria.MIS.Tools.FanSelection.DesktopApp.Modules.Shared
@@ -38,10 +39,10 @@ namespace Altaria.MIS.Tools.FanSelection.DesktopApp.Modules.Shared
                 // produced by an empty string.
                 if (xy.Length == 2)
                 {
-                    // A value that fails to parse becomes 0 instead of dropping the point. Parsing
-                    // uses the current culture.
-                    float.TryParse(xy[0], out var x);
-                    float.TryParse(xy[1], out var y);
+                    // A value that fails to parse becomes 0 instead of dropping the point. Values are
+                    // stored with a period for the decimals, whatever the current culture.
+                    float.TryParse(xy[0], NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out var x);
+                    float.TryParse(xy[1], NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out var y);
                     var p = new PointF((float)Math.Round(x, 2), (float)Math.Round(y, 2));
                     points.Add(p);
                 }

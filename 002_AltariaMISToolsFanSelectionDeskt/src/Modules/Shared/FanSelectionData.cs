@@ -255,11 +255,11 @@ namespace Altaria.MIS.Tools.FanSelection.DesktopApp.Modules.Shared
         public bool HasAMCAMark { get; set; }
         /// <summary>
         /// Computed, never stored on its own: it is the inverse of HasAMCAMark, so the energy index
-        /// note shows only for fans without the mark. Being get-only, its value is serialized but
-        /// ignored on read and recomputed.
+        /// note shows only for fans without the mark. Its value is serialized, but its setter
+        /// ignores it on read, so it is recomputed.
         /// </summary>
         [DataMember]
-        public bool IncludeFEINote => !HasAMCAMark;
+        public bool IncludeFEINote { get => !HasAMCAMark; private set { } }
     }
 
     /// <summary>

@@ -112,15 +112,7 @@ namespace Altaria.MIS.Tools.FanSelection.DesktopApp.Modules.Shared
                 if( table == null )
                     return;
 
-                for( int r = 0; r < table.Rows.Count; r++ )
-                {
-                    // Cells are removed from last to first so removal does not shift the indices
-                    // still to be visited. The emptied rows stay in the table.
-                    for( int c = table.Rows[r].Count - 1; c >= 0; c-- )
-                    {
-                        table.Rows[r].Cells[c].Remove( );
-                    }
-                }
+                table.Remove( );
             }
         }
     }

@@ -18,15 +18,15 @@ namespace Altaria.MIS.Tools.FanSelection.DesktopApp.Modules.Shared
 
         /// <summary>
         /// Turns a comma-separated tag list into one tag per line; e.g. "AHU-1,AHU-2" becomes
-        /// "AHU-1\nAHU-2". Spaces after commas are kept.
+        /// "AHU-1\nAHU-2". Spaces after commas are kept. Its setter ignores the serialized value.
         /// </summary>
         [DataMember]
-        public string? UnitList => AllUnitTag?.Replace( @",", "\n" );
+        public string? UnitList { get => AllUnitTag?.Replace( @",", "\n" ); private set { } }
 
         [DataMember]
         public string? JobName { get; set; }
         [DataMember]
-        public int JobNumber { get; set; }
+        public string? JobNumber { get; set; }
         [DataMember]
         public int Revision { get; set; }
         [DataMember]
