@@ -993,7 +993,7 @@ namespace Altaria.MIS.Tools.FanSelection.DesktopApp.ViewModels
                 await Task.Run(() => PdfExportService.Instance.Export(fileName, header, data));
                 IsBusy = false;
 
-                Process.Start(fileName);
+                Process.Start(new ProcessStartInfo(fileName) { UseShellExecute = true });
             }
             catch (Exception e)
             {
