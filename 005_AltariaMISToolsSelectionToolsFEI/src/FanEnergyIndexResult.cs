@@ -12,40 +12,42 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Contracts
     public abstract class FanEnergyIndexResult<T> : IFanEnergyIndexOutput<T> where T : IFanEnergyIndexInputs0
     {
         /// <summary>
-        /// Get-only, set once by the constructor; the result always refers to the inputs it was
-        /// computed from.
+        /// Set once by the constructor, or by the serializer on read; the result always refers to
+        /// the inputs it was computed from.
         /// </summary>
         [DataMember]
-        public T Input { get; }
+        public T Input { get; private set; }
 
         /// <summary>
         /// Status is derived on every read, so a result is Failed exactly when at least one error
-        /// has been added; warnings alone never change it.
+        /// has been added; warnings alone never change it. Status, HasErrors and HasWarnings are
+        /// serialized, but their setters ignore the value read.
         /// </summary>
         [DataMember]
-        public FanEnergyIndexResultStatus Status => ErrorsList.Any() ? FanEnergyIndexResultStatus.Failed : FanEnergyIndexResultStatus.Completed;
+        public FanEnergyIndexResultStatus Status { get => ErrorsList.Any() ? FanEnergyIndexResultStatus.Failed : FanEnergyIndexResultStatus.Completed; private set { } }
 
         /// <summary>
         /// Kept private so callers can only add through AddError, which keeps the list free of
         /// duplicates.
         /// </summary>
         [DataMember]
-        private List<string> ErrorsList { get; } = new List<string>();
+        private List<string> ErrorsList { get; set; } = new List<string>();
 
         [DataMember]
-        private List<string> WarningsList { get; } = new List<string>();
+        private List<string> WarningsList { get; set; } = new List<string>();
 
-        [DataMember]
+        /// <summary>
+        /// Read-only views of the serialized lists; a read-only collection can't be read back.
+        /// </summary>
         public IReadOnlyCollection<string> Errors => ErrorsList.AsReadOnly();
 
-        [DataMember]
         public IReadOnlyCollection<string> Warnings => WarningsList.AsReadOnly();
 
         [DataMember]
-        public bool HasErrors => ErrorsList.Any();
+        public bool HasErrors { get => ErrorsList.Any(); private set { } }
 
         [DataMember]
-        public bool HasWarnings => WarningsList.Any();
+        public bool HasWarnings { get => WarningsList.Any(); private set { } }
 
         protected FanEnergyIndexResult(T input)
         {

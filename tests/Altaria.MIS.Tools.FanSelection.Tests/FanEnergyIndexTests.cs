@@ -1,6 +1,7 @@
 using System;
 using Altaria.MIS.Tools.SelectionTools.FEI.Contracts;
 using Altaria.MIS.Tools.SelectionTools.FEI.Core;
+using Altaria.MIS.Tools.SelectionTools.FEI.Core.Common;
 using Xunit;
 
 namespace Altaria.MIS.Tools.FanSelection.Tests
@@ -54,6 +55,21 @@ namespace Altaria.MIS.Tools.FanSelection.Tests
             var withVfd = new FanEnergyIndexCalculator<FanEnergyIndexWithVfdOutput>(inputs).Calculate().FanElectricalIndex;
 
             Assert.InRange(withVfd, 0.5, withMotor - 0.001);
+        }
+
+        [Fact]
+        public void AResultAndAValueGoThroughTheDataContractSerializerAndBack()
+        {
+            var output = new FanEnergyIndexCalculator<FanEnergyIndexWithoutMotorOutput>(BareFan(8)).Calculate();
+            output.AddError("No reference motor");
+
+            var read = ReportDataTests.RoundTrip(output);
+
+            Assert.Equal(output.FanElectricalIndex, read.FanElectricalIndex);
+            Assert.Equal(8, read.Input.BHP);
+            Assert.Equal(new[] { "No reference motor" }, read.Errors);
+            Assert.Equal(FanEnergyIndexResultStatus.Failed, read.Status);
+            Assert.True(ReportDataTests.RoundTrip(ValueResult.Valid(1.5)).IsValid);
         }
 
         [Fact]

@@ -49,7 +49,7 @@ namespace Altaria.MIS.Tools.FanSelection.Tests
             Assert.Equal("P-100", readHeader.JobNumber);
         }
 
-        private static T RoundTrip<T>(T value)
+        internal static T RoundTrip<T>(T value)
         {
             var serializer = new DataContractSerializer(typeof(T));
             using var stream = new MemoryStream();

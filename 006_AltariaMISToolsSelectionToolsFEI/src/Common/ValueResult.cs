@@ -2,12 +2,15 @@ using System.Runtime.Serialization;
 
 namespace Altaria.MIS.Tools.SelectionTools.FEI.Core.Common
 {
+    [DataContract]
     public abstract class ValueResult
     {
-        ValueResultStatus Status { get; }
+        [DataMember]
+        ValueResultStatus Status { get; set; }
 
         /// <summary>
-        /// Status is set only by the constructor, so validity is fixed once a result is created.
+        /// Status is set only by the constructor or on read by the serializer, so validity is fixed
+        /// once a result is created.
         /// </summary>
         public bool IsValid => Status == ValueResultStatus.Valid;
 
@@ -36,7 +39,7 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core.Common
     }
 
     /// <summary>
-    /// Only Value is a data member; the status is not serialized.
+    /// Value is a data member beside the base class's status.
     /// </summary>
     [DataContract]
     public class ValueResult<T> : ValueResult where T : struct
