@@ -60,8 +60,8 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
 		{
 			// Single throws if no band covers the power or if two bands overlap at it, so the
 			// table's bands must tile the range with no gaps or shared edges. The band is chosen
-			// by the basis power, not the motor output power used in the polynomial.
-			ConstantsReferenceFanMotorEfficiency51DbRecord constants = FanEnergyIndexDataService.Instance.GetConstantsReferenceFanMotorEfficiency51().Single(x => x.MinMotorOutputPowerKw <= basisPower && x.MaxMotorOutputPowerKw >= basisPower);
+			// by the motor output power that the polynomial is evaluated at.
+			ConstantsReferenceFanMotorEfficiency51DbRecord constants = FanEnergyIndexDataService.Instance.GetConstantsReferenceFanMotorEfficiency51().Single(x => x.MinMotorOutputPowerKw <= motorOutputPower && x.MaxMotorOutputPowerKw >= motorOutputPower);
 
 			var coefficientA = constants.CoefficientA;
 			var coefficientB = constants.CoefficientB;

@@ -81,16 +81,16 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
         }
 
         /// <summary>
-        /// Looks up the band by basis power, while the polynomial is evaluated at motor output
-        /// power, so the two values can fall in different bands. Single throws if no band, or more
-        /// than one band, contains the power. Bands meeting at a shared edge match twice there.
+        /// Looks up the band by the motor output power that the polynomial is evaluated at. Single
+        /// throws if no band, or more than one band, contains the power. Bands meeting at a shared
+        /// edge match twice there.
         /// </summary>
         private double CalculateMotorEfficiency(double motorOutputPower, double basisPower)
         {
             // Get the coefficients of the reference motor
             ConstantsReferenceFanMotorEfficiency51DbRecord coefficients = FanEnergyIndexDataService.Instance.GetConstantsReferenceFanMotorEfficiency51().Single(x =>
-                x.MinMotorOutputPowerKw <= basisPower &&
-                x.MaxMotorOutputPowerKw >= basisPower);
+                x.MinMotorOutputPowerKw <= motorOutputPower &&
+                x.MaxMotorOutputPowerKw >= motorOutputPower);
 
             // Coefficient A
             double coefficientA = coefficients.CoefficientA;

@@ -52,9 +52,9 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
 
 		private double CalculateMotorEfficiency(double motorOutputPower, double basisPower)
 		{
-			// Exactly one band must contain the basis power, or Single throws, so the table's
-			// bands may not overlap or leave gaps.
-			ConstantsReferenceFanMotorEfficiency51DbRecord constants = FanEnergyIndexDataService.Instance.GetConstantsReferenceFanMotorEfficiency51().Single(x => x.MinMotorOutputPowerKw <= basisPower && x.MaxMotorOutputPowerKw >= basisPower);
+			// Exactly one band must contain the motor output power, or Single throws, so the
+			// table's bands may not overlap or leave gaps.
+			ConstantsReferenceFanMotorEfficiency51DbRecord constants = FanEnergyIndexDataService.Instance.GetConstantsReferenceFanMotorEfficiency51().Single(x => x.MinMotorOutputPowerKw <= motorOutputPower && x.MaxMotorOutputPowerKw >= motorOutputPower);
 
 			var coefficientA = constants.CoefficientA;
 			var coefficientB = constants.CoefficientB;
