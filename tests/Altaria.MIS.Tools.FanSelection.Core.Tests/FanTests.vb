@@ -126,8 +126,9 @@ Public Class FanTests
         Assert.Equal(ownInlet, inlet)
         Assert.NotEqual(elpfInlet, inlet)
         ' Below half its lowest tested speed of 500 rpm, size 365 is read at 500 rpm.
-        fan.Soundcalc8("C", 200, "Optiline HE", 0, outlet, ownInlet, 36.5, 365, 1)
-        Assert.All(ownInlet, Sub(band) Assert.NotNull(band))
+        Dim lowInlet(7) As Object
+        fan.Soundcalc8("C", 200, "Optiline HE", 0, outlet, lowInlet, 36.5, 365, 1)
+        Assert.All(lowInlet, Sub(band) Assert.NotNull(band))
     End Sub
 
     <Theory>
