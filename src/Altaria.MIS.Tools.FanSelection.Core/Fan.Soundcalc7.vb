@@ -115,7 +115,7 @@ Partial Public Class Fan
         OCTAVE.MoveFirst()
         Do While Not OCTAVE.Eof
             ' Each band's table level is normalised to 1000 rpm, a diameter ratio of 20 and unit
-            ' bandwidth; the loop at 240 reverses this with the actual speed and DIA.
+            ' bandwidth; the output loop below reverses this with the actual speed and DIA.
             oct_tot = 10 * FNL(1 + (1125 / (3.1416 * OCTAVE.Item("CF") * BW * RefDia2)) ^ (1.88))
             SOUND(J) = SPL(i) - (40 * FNL(FanInformation.Item("RPM") / 1000)) - (70 * FNL(RefDia2 / 20)) - (10 * FNL(OCTAVE.Item("BW"))) + oct_tot
             SPL3(J) = SPLA(i) - (40 * FNL(FanInformation.Item("RPM") / 1000)) - (70 * FNL(RefDia2 / 20)) - (10 * FNL(OCTAVE.Item("BW"))) + (oct_tot)

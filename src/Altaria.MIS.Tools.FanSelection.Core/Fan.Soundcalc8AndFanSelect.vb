@@ -35,7 +35,7 @@ Partial Public Class Fan
         Dim PS2 As Single
         Dim SNA2 As String
         Dim UPCFM As Integer
-        Dim LocalCFM As Object = 0 'issue 319
+        Dim LocalCFM As Object = 0
         Dim RPMNU As Object
         Dim R1 As Single
         Dim XE As Single

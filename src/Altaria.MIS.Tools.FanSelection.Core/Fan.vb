@@ -276,8 +276,8 @@ Partial Public Class Fan
             End If
         End If
 
-        ' CFM is recomputed per fan here, replacing the value set above; the range check at
-        ' 194 ran on the total before this split. FanQty must be nonzero.
+        ' CFM is recomputed per fan here, replacing the value set above; the range check
+        ' above ran on the total before this split. FanQty must be nonzero.
         CFM = ((Val(CFMInput) / Val(FanQty)) * 100 / PWV)
         SCF = 1.05 - (0.0005 * PWV)
         ' "SELECT" in any case runs a full selection. Otherwise the input is the size looked

@@ -703,7 +703,6 @@ namespace Altaria.MIS.Tools.FanSelection.DesktopApp.ViewModels
             WheelMaterialOptions.Add(new WheelMaterial { Id = 1, Value = "Steel" });
             WheelMaterialOptions.Add(new WheelMaterial { Id = 2, Value = "Aluminum" });
 
-            //Step 1
             FanTypeOptions.Add(new FanType { Id = 2, Value = "ELPF", IsDefault = false });
             FanTypeOptions.Add(new FanType { Id = 5, Value = "OLHE", IsDefault = true });
 

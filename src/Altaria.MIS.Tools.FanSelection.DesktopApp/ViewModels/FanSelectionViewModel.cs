@@ -87,7 +87,6 @@ namespace Altaria.MIS.Tools.FanSelection.DesktopApp.ViewModels
 
     public class FanUIInput
     {
-        //Inpust step 1
         public double Cfm { get; set; }
         public double TotalStaticPressure { get; set; }
         public double OperatingTemp { get; set; }
