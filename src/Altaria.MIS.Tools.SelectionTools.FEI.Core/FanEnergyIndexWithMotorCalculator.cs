@@ -40,7 +40,9 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
 			// The basis flow and pressure offsets are added before multiplying, and the pressure
 			// offset scales with density relative to 0.075. The divisor includes a fixed 0.6
 			// efficiency.
-			return (selectedFlow + UnitValues.BasisFlow) * (selectedPressure + UnitValues.BasisPressure * (selectedDensity / 0.075)) / (UnitValues.Factor * 0.6);
+			return (selectedFlow + UnitValues.BasisFlow)
+				* (selectedPressure + UnitValues.BasisPressure * (selectedDensity / FanEnergyIndexConstants.StandardDensity))
+				/ (UnitValues.Factor * FanEnergyIndexConstants.BasisPressureEfficiency);
 		}
 
 		private double CalculateTransmissionEfficiency(double basisPower)
@@ -72,8 +74,11 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
 			// The fourth-order polynomial is in log10 of the power times 0.7457, which turns
 			// horsepower into kilowatts. The power must be positive, or Log10 gives NaN or
 			// negative infinity.
-			return coefficientA * Math.Pow(Math.Log10(motorOutputPower * 0.7457), 4) + coefficientB * Math.Pow(Math.Log10(motorOutputPower * 0.7457), 3) + coefficientC *
-			Math.Pow(Math.Log10(motorOutputPower * 0.7457), 2) + coefficientD * Math.Pow(Math.Log10(motorOutputPower * 0.7457), 1) + coefficientE;
+			return coefficientA * Math.Pow(Math.Log10(motorOutputPower * FanEnergyIndexConstants.MotorEfficiencyConstant), 4)
+				+ coefficientB * Math.Pow(Math.Log10(motorOutputPower * FanEnergyIndexConstants.MotorEfficiencyConstant), 3)
+				+ coefficientC * Math.Pow(Math.Log10(motorOutputPower * FanEnergyIndexConstants.MotorEfficiencyConstant), 2)
+				+ coefficientD * Math.Pow(Math.Log10(motorOutputPower * FanEnergyIndexConstants.MotorEfficiencyConstant), 1)
+				+ coefficientE;
 		}
 
 		private double CalculateFanElectricalPowerReference(double basisPower, double transmissionEfficiency, double motorEfficiency)
@@ -85,7 +90,7 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
 		{
 			// The match is exact and case-sensitive. Any other text, including a different case,
 			// keeps the computed belt efficiency, and a null transmission type throws.
-			var fanTransmissionEfficiencyReference = transmissionType.Equals("Direct Drive") ? 1d : transmissionEfficiency;
+			var fanTransmissionEfficiencyReference = transmissionType.Equals("Direct Drive") ? FanEnergyIndexConstants.DirectDriveEfficiency : transmissionEfficiency;
 
 			return fanTransmissionEfficiencyReference;
 		}
@@ -114,8 +119,11 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
 
 			var coefficientE = coefficients.CoefficientE;
 
-			return coefficientA * Math.Pow(Math.Log10(motorOutputPowerDefault * 0.7457), 4) + coefficientB * Math.Pow(Math.Log10(motorOutputPowerDefault * 0.7457), 3) +
-			coefficientC * Math.Pow(Math.Log10(motorOutputPowerDefault * 0.7457), 2) + coefficientD * Math.Pow(Math.Log10(motorOutputPowerDefault * 0.7457), 1) + coefficientE;
+			return coefficientA * Math.Pow(Math.Log10(motorOutputPowerDefault * FanEnergyIndexConstants.MotorEfficiencyConstant), 4)
+				+ coefficientB * Math.Pow(Math.Log10(motorOutputPowerDefault * FanEnergyIndexConstants.MotorEfficiencyConstant), 3)
+				+ coefficientC * Math.Pow(Math.Log10(motorOutputPowerDefault * FanEnergyIndexConstants.MotorEfficiencyConstant), 2)
+				+ coefficientD * Math.Pow(Math.Log10(motorOutputPowerDefault * FanEnergyIndexConstants.MotorEfficiencyConstant), 1)
+				+ coefficientE;
 		}
 
 		private double CalculateFanElectricalPowerActual(double shaftPower, double transmissionEfficiencyReference, double motorEfficiencyDefault)
@@ -240,7 +248,7 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
 
 			// The motor path always treats the drive as direct, whatever Input.TransmissionType
 			// says.
-			double directDriveEfficiency = 1d;
+			double directDriveEfficiency = FanEnergyIndexConstants.DirectDriveEfficiency;
 
 			double motorOutputPowerHm = CalculateMotorOutputPowerHm(Input.BHP, directDriveEfficiency);
 

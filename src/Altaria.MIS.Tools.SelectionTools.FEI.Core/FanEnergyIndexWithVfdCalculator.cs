@@ -55,8 +55,8 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
         {
             // Reference shaft power
             double basisPower = (selectedFlow + UnitValues.BasisFlow)
-                        * (selectedPressure + UnitValues.BasisPressure * (selectedDensity / 0.075))
-                        / (UnitValues.Factor * 0.6);
+                        * (selectedPressure + UnitValues.BasisPressure * (selectedDensity / FanEnergyIndexConstants.StandardDensity))
+                        / (UnitValues.Factor * FanEnergyIndexConstants.BasisPressureEfficiency);
 
             return basisPower;
         }
@@ -110,13 +110,13 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
             // Calculate the motor efficiency of the reference
             double motorEfficiency =
                         coefficientA 
-                        * Math.Pow(Math.Log10(motorOutputPower * 0.7457), 4) 
+                        * Math.Pow(Math.Log10(motorOutputPower * FanEnergyIndexConstants.MotorEfficiencyConstant), 4) 
                         + coefficientB
-                        * Math.Pow(Math.Log10(motorOutputPower * 0.7457), 3)
+                        * Math.Pow(Math.Log10(motorOutputPower * FanEnergyIndexConstants.MotorEfficiencyConstant), 3)
                         + coefficientC
-                        * Math.Pow(Math.Log10(motorOutputPower * 0.7457), 2)
+                        * Math.Pow(Math.Log10(motorOutputPower * FanEnergyIndexConstants.MotorEfficiencyConstant), 2)
                         + coefficientD
-                        * Math.Pow(Math.Log10(motorOutputPower * 0.7457), 1)
+                        * Math.Pow(Math.Log10(motorOutputPower * FanEnergyIndexConstants.MotorEfficiencyConstant), 1)
                         + coefficientE;
 
             // A quartic in log10 of the power after the 0.7457 hp-to-kW factor. A power of zero or
@@ -143,7 +143,7 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
             // Fan transmission efficiency reference
             double fanTransmissionEfficiencyReference;
             if (transmissionType.Equals("Direct Drive"))
-                fanTransmissionEfficiencyReference = 1;
+                fanTransmissionEfficiencyReference = FanEnergyIndexConstants.DirectDriveEfficiency;
             else
                 fanTransmissionEfficiencyReference = transmissionEfficiency;
             return fanTransmissionEfficiencyReference;
@@ -188,13 +188,13 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
             // Calculate the motor efficiency default
             double motorEfficiencyDefault =
                         coefficientA
-                        * Math.Pow(Math.Log10(motorOutputPowerDefault * 0.7457), 4)
+                        * Math.Pow(Math.Log10(motorOutputPowerDefault * FanEnergyIndexConstants.MotorEfficiencyConstant), 4)
                         + coefficientB
-                        * Math.Pow(Math.Log10(motorOutputPowerDefault * 0.7457), 3)
+                        * Math.Pow(Math.Log10(motorOutputPowerDefault * FanEnergyIndexConstants.MotorEfficiencyConstant), 3)
                         + coefficientC
-                        * Math.Pow(Math.Log10(motorOutputPowerDefault * 0.7457), 2)
+                        * Math.Pow(Math.Log10(motorOutputPowerDefault * FanEnergyIndexConstants.MotorEfficiencyConstant), 2)
                         + coefficientD
-                        * Math.Pow(Math.Log10(motorOutputPowerDefault * 0.7457), 1)
+                        * Math.Pow(Math.Log10(motorOutputPowerDefault * FanEnergyIndexConstants.MotorEfficiencyConstant), 1)
                         + coefficientE;
 
             return motorEfficiencyDefault;
@@ -489,7 +489,7 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
             double motorCoefficientC = GetMotorCoefficientsPerformance(motorLookupPower, motorPoles, out var motorCoefficientA, out var motorCoefficientB);
 
             // Direct drive efficiency
-            double directDriveEfficiency = 1;
+            double directDriveEfficiency = FanEnergyIndexConstants.DirectDriveEfficiency;
 
             // Call method to get motor output power Hm
             double motorOutputPowerHm = CalculateMotorOutputPowerHm(Input.BHP, directDriveEfficiency);

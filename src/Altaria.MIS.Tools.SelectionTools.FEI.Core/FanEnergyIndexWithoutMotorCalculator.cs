@@ -35,7 +35,9 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
 		{
 			// The flow and pressure offsets are added first, and the pressure offset scales with
 			// density over 0.075. A fixed 0.6 sits in the divisor.
-			return (selectedFlow + UnitValues.BasisFlow) * (selectedPressure + UnitValues.BasisPressure * (selectedDensity / 0.075)) / (UnitValues.Factor * 0.6);
+			return (selectedFlow + UnitValues.BasisFlow)
+				* (selectedPressure + UnitValues.BasisPressure * (selectedDensity / FanEnergyIndexConstants.StandardDensity))
+				/ (UnitValues.Factor * FanEnergyIndexConstants.BasisPressureEfficiency);
 		}
 
 		private double CalculateTransmissionEfficiency(double basisPower)
@@ -64,8 +66,11 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
 
 			// Multiplying by 0.7457 turns horsepower into kilowatts before log10; non-positive
 			// power gives NaN or negative infinity.
-			return coefficientA * Math.Pow(Math.Log10(motorOutputPower * 0.7457), 4) + coefficientB * Math.Pow(Math.Log10(motorOutputPower * 0.7457), 3) + coefficientC *
-			Math.Pow(Math.Log10(motorOutputPower * 0.7457), 2) + coefficientD * Math.Pow(Math.Log10(motorOutputPower * 0.7457), 1) + coefficientE;
+			return coefficientA * Math.Pow(Math.Log10(motorOutputPower * FanEnergyIndexConstants.MotorEfficiencyConstant), 4)
+				+ coefficientB * Math.Pow(Math.Log10(motorOutputPower * FanEnergyIndexConstants.MotorEfficiencyConstant), 3)
+				+ coefficientC * Math.Pow(Math.Log10(motorOutputPower * FanEnergyIndexConstants.MotorEfficiencyConstant), 2)
+				+ coefficientD * Math.Pow(Math.Log10(motorOutputPower * FanEnergyIndexConstants.MotorEfficiencyConstant), 1)
+				+ coefficientE;
 		}
 
 		private double CalculateFanElectricalPowerReference(double basisPower, double transmissionEfficiency, double motorEfficiency)
@@ -76,7 +81,7 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
 		private double CalculateFanTransmissionEfficiencyReference(string transmissionType, double transmissionEfficiency)
 		{
 			// Only the exact, case-sensitive text "Direct Drive" gives 1; a null value throws.
-			var fanTransmissionEfficiencyReference = transmissionType.Equals("Direct Drive") ? 1d : transmissionEfficiency;
+			var fanTransmissionEfficiencyReference = transmissionType.Equals("Direct Drive") ? FanEnergyIndexConstants.DirectDriveEfficiency : transmissionEfficiency;
 
 			return fanTransmissionEfficiencyReference;
 		}
@@ -105,8 +110,11 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
 
 			var coefficientE = coefficients.CoefficientE;
 
-			return coefficientA * Math.Pow(Math.Log10(motorOutputPowerDefault * 0.7457), 4) + coefficientB * Math.Pow(Math.Log10(motorOutputPowerDefault * 0.7457), 3) +
-			coefficientC * Math.Pow(Math.Log10(motorOutputPowerDefault * 0.7457), 2) + coefficientD * Math.Pow(Math.Log10(motorOutputPowerDefault * 0.7457), 1) + coefficientE;
+			return coefficientA * Math.Pow(Math.Log10(motorOutputPowerDefault * FanEnergyIndexConstants.MotorEfficiencyConstant), 4)
+				+ coefficientB * Math.Pow(Math.Log10(motorOutputPowerDefault * FanEnergyIndexConstants.MotorEfficiencyConstant), 3)
+				+ coefficientC * Math.Pow(Math.Log10(motorOutputPowerDefault * FanEnergyIndexConstants.MotorEfficiencyConstant), 2)
+				+ coefficientD * Math.Pow(Math.Log10(motorOutputPowerDefault * FanEnergyIndexConstants.MotorEfficiencyConstant), 1)
+				+ coefficientE;
 		}
 
 		private double CalculateFanElectricalPowerActual(double shaftPower, double transmissionEfficiencyReference, double motorEfficiencyDefault)
