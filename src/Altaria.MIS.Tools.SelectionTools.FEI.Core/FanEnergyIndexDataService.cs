@@ -28,7 +28,7 @@ internal class FanEnergyIndexDataService
 
     #endregion
 
-    #region Singlenton Instance
+    #region Singleton Instance
 
     /// <summary>
     /// Provides access to the singleton instance of the <see cref="FanEnergyIndexDataService"/>.
@@ -81,8 +81,7 @@ internal class FanEnergyIndexDataService
 
         // ToArray fully reads the rows before the commit and before the connection is disposed at
         // the end of scope.
-        var result = conn.Query<ConstantsReferenceFanMotorEfficiency51DbRecord>(query, null, trans).ToArray();
-        _constantsReferenceFanMotorEfficiency = result;
+        _constantsReferenceFanMotorEfficiency = conn.Query<ConstantsReferenceFanMotorEfficiency51DbRecord>(query, null, trans).ToArray();
         trans.Commit();
         return _constantsReferenceFanMotorEfficiency;
         }
@@ -112,8 +111,7 @@ internal class FanEnergyIndexDataService
                     FROM constants_reference_fan_motor_efficiency_5_1
                 ";
 
-        var result = conn.Query<ConstantsReferenceFanMotorEfficiency51DbRecord>(query, null, trans).ToArray();
-        _constantsReferenceFanMotorEfficiency = result;
+        _constantsReferenceFanMotorEfficiency = conn.Query<ConstantsReferenceFanMotorEfficiency51DbRecord>(query, null, trans).ToArray();
         trans.Commit();
         return _constantsReferenceFanMotorEfficiency;
     }
@@ -137,8 +135,7 @@ internal class FanEnergyIndexDataService
                 FROM constants_motor_nominal_efficiency
            ";
 
-        var result = conn.Query<ConstantsMotorNominalEfficiencyDbRecord>(query, null, trans).ToArray();
-        _constantsMotorNominalEfficiency = result;
+        _constantsMotorNominalEfficiency = conn.Query<ConstantsMotorNominalEfficiencyDbRecord>(query, null, trans).ToArray();
         trans.Commit();
         return _constantsMotorNominalEfficiency;
     }
@@ -192,8 +189,7 @@ internal class FanEnergyIndexDataService
                     FROM rpm_poles_conversion
                 ";
 
-        var result = conn.Query<RpmPolesConversionDbRecord>(query, null, trans).ToArray();
-        _rpmPolesConversion = result;
+        _rpmPolesConversion = conn.Query<RpmPolesConversionDbRecord>(query, null, trans).ToArray();
         trans.Commit();
         return _rpmPolesConversion;
     }
@@ -219,8 +215,7 @@ internal class FanEnergyIndexDataService
                     FROM constants_motor_performance
                 ";
 
-        var result = conn.Query<ConstantsMotorPerformanceDbRecord>(query, null, trans).ToArray();
-        _motorPerformance = result;
+        _motorPerformance = conn.Query<ConstantsMotorPerformanceDbRecord>(query, null, trans).ToArray();
         trans.Commit();
         return _motorPerformance;
     }
@@ -242,8 +237,7 @@ internal class FanEnergyIndexDataService
                     FROM constants_vfd_performance
                 ";
 
-        var result = conn.Query<ConstantsVfdPerformanceDbRecord>(query, null, trans).ToArray();
-        _vfdPerformance = result;
+        _vfdPerformance = conn.Query<ConstantsVfdPerformanceDbRecord>(query, null, trans).ToArray();
         trans.Commit();
 
         return _vfdPerformance;
@@ -270,8 +264,7 @@ internal class FanEnergyIndexDataService
                     FROM constants_polyphase_induction_motor_performance
                 ";
 
-        var result = conn.Query<ConstantsPolyphaseInductionDbRecord>(query, null, trans).ToArray();
-        _polyphaseInduction = result;
+        _polyphaseInduction = conn.Query<ConstantsPolyphaseInductionDbRecord>(query, null, trans).ToArray();
         trans.Commit();
 
         return _polyphaseInduction;

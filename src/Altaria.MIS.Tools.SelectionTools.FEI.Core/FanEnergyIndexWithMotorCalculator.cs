@@ -16,8 +16,6 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
 
 		public FanEnergyIndexWithMotorCalculator(FanEnergyIndexWithMotorInputs inputs) : base(inputs)
 		{
-			UnitValues = new UnitConstants();
-
 			// The unit constants decide whether flow, pressure and the divisor in the basis shaft
 			// power are read in inch-pound or metric terms, so inputs must match
 			// Input.IsInchPoundUnit.
@@ -90,9 +88,7 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
 		{
 			// The match is exact and case-sensitive. Any other text, including a different case,
 			// keeps the computed belt efficiency, and a null transmission type throws.
-			var fanTransmissionEfficiencyReference = transmissionType.Equals("Direct Drive") ? FanEnergyIndexConstants.DirectDriveEfficiency : transmissionEfficiency;
-
-			return fanTransmissionEfficiencyReference;
+			return transmissionType.Equals("Direct Drive") ? FanEnergyIndexConstants.DirectDriveEfficiency : transmissionEfficiency;
 		}
 
 		private double CalculateDefaultMotorOutputPower(double shaftPower, double transmissionEfficiency)
@@ -149,12 +145,12 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
 
 			// The nominal speed must match a row exactly by double equality, so a value such as
 			// 1750.0001 finds no row and throws.
-			var nominalRPM = rpmPolesConversion.Single(i => i.NominalRpm.Equals(nominalRpm));
+			var conversion = rpmPolesConversion.Single(i => i.NominalRpm.Equals(nominalRpm));
 
 			// Id is the row position used by CalculateMotorNominalEfficiency, not a pole count.
-			polesIndex = rpmPolesConversion.Single(i => i.NominalRpm.Equals(nominalRpm)).Id;
+			polesIndex = conversion.Id;
 
-			return nominalRPM.NumPoles;
+			return conversion.NumPoles;
 		}
 
 		private double CalculateMotorNominalEfficiency(double hpValue, int poleIndex)
@@ -164,10 +160,8 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
 			// rows throws IndexOutOfRangeException.
 			var index = poleIndex * 2 - 1;
 
-			var motorNominalEfficiency = FanEnergyIndexDataService.Instance.GetConstantsMotorNominalEfficiency().Where(i => i.HpValue.Equals(hpValue))
+			return FanEnergyIndexDataService.Instance.GetConstantsMotorNominalEfficiency().Where(i => i.HpValue.Equals(hpValue))
 			.OrderBy(i => i.Id).ToArray()[index - 1].Poles;
-
-			return motorNominalEfficiency;
 		}
 
 		private double GetMotorCoefficientsPerformance(double hpValue, int numPoles, out double motorCoefficientA, out double motorCoefficientB)

@@ -22,9 +22,6 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
         /// <param name="inputs">The inputs.</param>
         public FanEnergyIndexWithVfdCalculator(FanEnergyIndexWithVfdInputs inputs) : base(inputs)
         {
-            // Init object
-            UnitValues = new UnitConstants();
-
             // Get units constants
             UnitValues = FanEnergyIndexConstants.GetUnitConstants(Input.IsInchPoundUnit);
         }
@@ -40,10 +37,8 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
             // comes out infinite or negative.
             double densityStandardAltitude =
                 14.69692 - 5.316661e-4 * altitude + 7.489689e-9 * Math.Pow(altitude, 2);
-            double density = (2.036 * densityStandardAltitude)
+            return (2.036 * densityStandardAltitude)
                       / (0.7543 * (operatingTemperature + 459.7));
-
-            return density;
         }
 
         /// <summary>
@@ -54,11 +49,9 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
         private double CalculateBasisShaftPower(double selectedFlow, double selectedPressure, double selectedDensity)
         {
             // Reference shaft power
-            double basisPower = (selectedFlow + UnitValues.BasisFlow)
+            return (selectedFlow + UnitValues.BasisFlow)
                         * (selectedPressure + UnitValues.BasisPressure * (selectedDensity / FanEnergyIndexConstants.StandardDensity))
                         / (UnitValues.Factor * FanEnergyIndexConstants.BasisPressureEfficiency);
-
-            return basisPower;
         }
 
         /// <summary>
@@ -69,15 +62,13 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
         private double CalculateTransmissionEfficiency(double basisPower)
         {
             // Transmission efficiency
-            double transmissionEfficiency = 0.96 * Math.Pow(basisPower / (basisPower + UnitValues.TransmissionEfficiencyConstant), 0.05);
-            return transmissionEfficiency;
+            return 0.96 * Math.Pow(basisPower / (basisPower + UnitValues.TransmissionEfficiencyConstant), 0.05);
         }
 
         private double CalculateMotorOutputPower(double basisPower, double transmissionEfficiency)
         {
             // Motor output power
-            double motorOutputPower = basisPower / transmissionEfficiency;
-            return motorOutputPower;
+            return basisPower / transmissionEfficiency;
         }
 
         /// <summary>
@@ -108,8 +99,9 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
             double coefficientE = coefficients.CoefficientE;
 
             // Calculate the motor efficiency of the reference
-            double motorEfficiency =
-                        coefficientA 
+            // A quartic in log10 of the power after the 0.7457 hp-to-kW factor. A power of zero or
+            // less makes the log undefined (NaN or negative infinity), and so does the result.
+            return coefficientA 
                         * Math.Pow(Math.Log10(motorOutputPower * FanEnergyIndexConstants.MotorEfficiencyConstant), 4) 
                         + coefficientB
                         * Math.Pow(Math.Log10(motorOutputPower * FanEnergyIndexConstants.MotorEfficiencyConstant), 3)
@@ -118,20 +110,14 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
                         + coefficientD
                         * Math.Pow(Math.Log10(motorOutputPower * FanEnergyIndexConstants.MotorEfficiencyConstant), 1)
                         + coefficientE;
-
-            // A quartic in log10 of the power after the 0.7457 hp-to-kW factor. A power of zero or
-            // less makes the log undefined (NaN or negative infinity), and so does the result.
-            return motorEfficiency;
         }
 
         private double CalculateFanElectricalPowerReference(double basisPower, double transmissionEfficiency, double motorEfficiency)
         {
             // Fan electrical power reference
-            double fanElectricalPowerReference =
-                        basisPower
+            return basisPower
                         * (1 / transmissionEfficiency)
                         * (1 / motorEfficiency);
-            return fanElectricalPowerReference;
         }
 
         /// <summary>
@@ -141,18 +127,12 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
         private double CalculateFanTransmissionEfficiencyReference(string transmissionType, double transmissionEfficiency)
         {
             // Fan transmission efficiency reference
-            double fanTransmissionEfficiencyReference;
-            if (transmissionType.Equals("Direct Drive"))
-                fanTransmissionEfficiencyReference = FanEnergyIndexConstants.DirectDriveEfficiency;
-            else
-                fanTransmissionEfficiencyReference = transmissionEfficiency;
-            return fanTransmissionEfficiencyReference;
+            return transmissionType.Equals("Direct Drive") ? FanEnergyIndexConstants.DirectDriveEfficiency : transmissionEfficiency;
         }
 
         private double CalculateDefaultMotorOutputPower(double shaftPower, double transmissionEfficiency)
         {
-            double motorOutputPower = (shaftPower / transmissionEfficiency);
-            return motorOutputPower;
+            return shaftPower / transmissionEfficiency;
         }
 
         /// <summary>
@@ -162,10 +142,9 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
         private ConstantsReferenceFanMotorEfficiency51DbRecord GetMotorCoefficients(double motorOutputPower)
         {
             // Motor coefficients
-            ConstantsReferenceFanMotorEfficiency51DbRecord coefficients = FanEnergyIndexDataService.Instance.GetConstantsReferenceFanMotorEfficiency6263().Single(x =>
+            return FanEnergyIndexDataService.Instance.GetConstantsReferenceFanMotorEfficiency6263().Single(x =>
                 x.MinMotorOutputPowerKw <= motorOutputPower &&
                 x.MaxMotorOutputPowerKw >= motorOutputPower);
-            return coefficients;
         }
 
         private double CalculateMotorEfficiencyDefault(ConstantsReferenceFanMotorEfficiency51DbRecord coefficients, double motorOutputPowerDefault)
@@ -186,8 +165,7 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
             double coefficientE = coefficients.CoefficientE;
 
             // Calculate the motor efficiency default
-            double motorEfficiencyDefault =
-                        coefficientA
+            return coefficientA
                         * Math.Pow(Math.Log10(motorOutputPowerDefault * FanEnergyIndexConstants.MotorEfficiencyConstant), 4)
                         + coefficientB
                         * Math.Pow(Math.Log10(motorOutputPowerDefault * FanEnergyIndexConstants.MotorEfficiencyConstant), 3)
@@ -196,25 +174,20 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
                         + coefficientD
                         * Math.Pow(Math.Log10(motorOutputPowerDefault * FanEnergyIndexConstants.MotorEfficiencyConstant), 1)
                         + coefficientE;
-
-            return motorEfficiencyDefault;
         }
 
         private double CalculateFanElectricalPowerActual(double shaftPower, double transmissionEfficiencyReference, double motorEfficiencyDefault)
         {
             // Calculate the fan electrical power actual
-            double fanElectricalPowerActual =
-                        shaftPower
+            return shaftPower
                         * (1 / transmissionEfficiencyReference)
                         * (1 / motorEfficiencyDefault);
-            return fanElectricalPowerActual;
         }
 
         private double CalculateFanElectricalIndex(double fanElectricalPowerReference, double fanElectricalPowerActual)
         {
             // Calculate the fan electrical index
-            double fanElectricalIndex = fanElectricalPowerReference / fanElectricalPowerActual;
-            return fanElectricalIndex;
+            return fanElectricalPowerReference / fanElectricalPowerActual;
         }
 
         /// <summary>
@@ -223,8 +196,7 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
         private double GetMotorLookupPower(double motorPower)
         {
             // Get the motor lookup power
-            MotorLookupPowerDbRecord motorLookupPower = FanEnergyIndexDataService.Instance.GetMotorLookupPower(motorPower).Single();
-            return motorLookupPower.HpValue;
+            return FanEnergyIndexDataService.Instance.GetMotorLookupPower(motorPower).Single().HpValue;
         }
 
         /// <summary>
@@ -241,10 +213,8 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
                 rpmPolesConversionList.Single(i => i.NominalRpm.Equals(nominalRpm));
 
             // Pole selected
-            int defaultPoles = rpmPolesConversion.NumPoles;
-            // Repeats the same Single query as above, so it always finds the same row.
-            polesIndex = rpmPolesConversionList.Single(i => i.NominalRpm.Equals(nominalRpm)).Id;
-            return defaultPoles;
+            polesIndex = rpmPolesConversion.Id;
+            return rpmPolesConversion.NumPoles;
         }
 
         /// <summary>
@@ -264,8 +234,7 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
                 .OrderBy(i => i.Id)
                 .ToArray();
 
-            double motorNominalEfficiencyValue = motorNominalEfficiency[motorNominalEfficiencyIndex - poleIndexStartValue].Poles;
-            return motorNominalEfficiencyValue;
+            return motorNominalEfficiency[motorNominalEfficiencyIndex - poleIndexStartValue].Poles;
         }
 
         private double GetMotorCoefficientsPerformance(double hpValue, int numPoles,
@@ -287,22 +256,19 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
                 i.TypePole.Equals("b"));
             motorCoefficientA = motorCoefficientDatabaseA.Poles;
             motorCoefficientB = motorCoefficientDatabaseB.Poles;
-            double motorCoefficientC = 1 - (motorCoefficientA / (motorCoefficientB + 1));
-            return motorCoefficientC;
+            return 1 - (motorCoefficientA / (motorCoefficientB + 1));
         }
 
         private double CalculateMotorOutputPowerHm(double shaftPower, double directDriveEfficiency)
         {
             // Calculate motor output power
-            double motorOutputPowerHm = (shaftPower / directDriveEfficiency);
-            return motorOutputPowerHm;
+            return shaftPower / directDriveEfficiency;
         }
 
         private double CalculateMotorLoadRatio(double motorOutputPowerHm, double motorPower)
         {
             // Calculate motor load ratio
-            double motorLoadRatio = (motorOutputPowerHm / motorPower);
-            return motorLoadRatio;
+            return motorOutputPowerHm / motorPower;
         }
 
         private double CalculateMotorNoVfdEfficiency(
@@ -313,22 +279,17 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
             double motorLoadRatio)
         {
             // Calculate motor no vfd efficiency
-            double motorNoVfdEfficiency =
-                motorNominalEfficiency *
+            return motorNominalEfficiency *
                 (motorCoefficientA * motorLoadRatio / (motorCoefficientB + motorLoadRatio) +
                  motorCoefficientC * Math.Pow(motorLoadRatio, 2));
-            return motorNoVfdEfficiency;
         }
 
         private double CalculateMotorFanEnergyPowerNoVfd(double shaftPower, double directDriveEfficiency, double motorNoVfdEfficiency)
         {
             // Calculate motor fan energy power no vfd
-            const int constantValue = 1;
-            double motorFanEnergyPowerNoVfd =
-                shaftPower
-                * (constantValue / directDriveEfficiency)
-                * (constantValue / motorNoVfdEfficiency);
-            return motorFanEnergyPowerNoVfd;
+            return shaftPower
+                * (1 / directDriveEfficiency)
+                * (1 / motorNoVfdEfficiency);
         }
 
         /// <summary>
@@ -340,14 +301,11 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
             // Get vfd performance coefficients
             var constantsVfdPerformanceList = FanEnergyIndexDataService.Instance.GetConstantsVfdPerformance();
             var vfdCoefficients = constantsVfdPerformanceList.Where(i => i.HpValue.Equals(hpValue)).ToArray();
-            var vfdCoefficientD = vfdCoefficients.Single(i => i.TypeConstant == "d");
-            coefficientD = vfdCoefficientD.PerformanceValue;
+            coefficientD = vfdCoefficients.Single(i => i.TypeConstant == "d").PerformanceValue;
 
-            var vfdCoefficientE = vfdCoefficients.Single(i => i.TypeConstant != null && i.HpValue.Equals(hpValue) && i.TypeConstant.Equals("e"));
-            coefficientE = vfdCoefficientE.PerformanceValue;
+            coefficientE = vfdCoefficients.Single(i => i.TypeConstant != null && i.HpValue.Equals(hpValue) && i.TypeConstant.Equals("e")).PerformanceValue;
 
-            var vfdCoefficientF = vfdCoefficients.Single(i => i.TypeConstant != null && i.HpValue.Equals(hpValue) && i.TypeConstant.Equals("f"));
-            coefficientF = vfdCoefficientF.PerformanceValue;
+            coefficientF = vfdCoefficients.Single(i => i.TypeConstant != null && i.HpValue.Equals(hpValue) && i.TypeConstant.Equals("f")).PerformanceValue;
         }
         private double GetMotorVfdCoefficients(double motorLookupPower, 
             int numPoles,
@@ -356,16 +314,13 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
         {
             // Get motor vfd coefficients
             var constantsPolyphaseInductionList = FanEnergyIndexDataService.Instance.GetConstantsPolyphaseInduction();
-            var motorVfdCoefficientH = constantsPolyphaseInductionList.Where(i =>
-                i.HpValue.Equals(motorLookupPower) && i.NumPoles.Equals(numPoles)).Single(i => i.TypePole == "h");
-            coefficientH = motorVfdCoefficientH.Poles;
+            coefficientH = constantsPolyphaseInductionList.Where(i =>
+                i.HpValue.Equals(motorLookupPower) && i.NumPoles.Equals(numPoles)).Single(i => i.TypePole == "h").Poles;
 
-            var motorVfdCoefficientG = constantsPolyphaseInductionList.Where(i =>
-                i.HpValue.Equals(motorLookupPower) && i.NumPoles.Equals(numPoles)).Single(i => i.TypePole == "g");
-            coefficientG = motorVfdCoefficientG.Poles;
+            coefficientG = constantsPolyphaseInductionList.Where(i =>
+                i.HpValue.Equals(motorLookupPower) && i.NumPoles.Equals(numPoles)).Single(i => i.TypePole == "g").Poles;
 
-            var motorVfdCoefficientI = 1 - (coefficientG / (coefficientH + 1));
-            return motorVfdCoefficientI;
+            return 1 - (coefficientG / (coefficientH + 1));
         }
 
         private double CalculateMotorVfdEfficiency(double motorNominalEfficiency, 
@@ -375,11 +330,9 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
             double motorVfdCoefficientI)
         {
             // Calculate motor vfd efficiency
-            double motorVfdEfficiency =
-                motorNominalEfficiency *
+            return motorNominalEfficiency *
                 (motorVfdCoefficientG * motorLoadRadio / (motorVfdCoefficientH + motorLoadRadio) +
                  motorVfdCoefficientI * Math.Pow(motorLoadRadio, 2));
-            return motorVfdEfficiency;
         }
 
         /// <summary>
@@ -389,16 +342,14 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
         private double CalculateMotorsVfd(double motorQuantity, double vfdQuantity)
         {
             // Calculate motorsVfd
-            double motorsVfd = Math.Ceiling(motorQuantity / vfdQuantity);
-            return motorsVfd;
+            return Math.Ceiling(motorQuantity / vfdQuantity);
         }
 
         private double CalculateVfdEfficiency(double coefficientD, double vfdLoadRadio, double coefficientE, double coefficientF)
         {
             // Calculate vfd efficiency
-            double vfdEfficiency = coefficientD * vfdLoadRadio / (coefficientE + vfdLoadRadio) +
-                                        coefficientF * vfdLoadRadio;
-            return vfdEfficiency;
+            return coefficientD * vfdLoadRadio / (coefficientE + vfdLoadRadio) +
+                coefficientF * vfdLoadRadio;
         }
 
         /// <summary>
@@ -408,27 +359,21 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
         private double CalculateVfdLoadRadio(double motorsVfd, double motorOutputPower, double motorVfdEfficiency, double vfdPower)
         {
             // Calculate vfd load radio
-            double vfdLoadRadio =
-                motorsVfd * motorOutputPower / (motorVfdEfficiency * vfdPower);
-            return vfdLoadRadio;
+            return motorsVfd * motorOutputPower / (motorVfdEfficiency * vfdPower);
         }
 
         private double CalculateVfdAndMotorEfficiency(double motorVfdEfficiency, double vfdEfficiency)
         {
             // Calculate vfd and motor efficiency
-            double vfdAndMotorEfficiency = motorVfdEfficiency * vfdEfficiency;
-            return vfdAndMotorEfficiency;
+            return motorVfdEfficiency * vfdEfficiency;
         }
 
         private double CalculateFanEnergyPowerVfd(double shaftPower, double driveEfficiency, double vfdAndMotorEfficiency)
         {
             // Calculate fan energy power vfd
-            const int constantValue = 1;
-            double fanEnergyPowerVfd =
-                shaftPower
-                * (constantValue / driveEfficiency)
-                * (constantValue / vfdAndMotorEfficiency);
-            return fanEnergyPowerVfd;
+            return shaftPower
+                * (1 / driveEfficiency)
+                * (1 / vfdAndMotorEfficiency);
         }
 
         /// <summary>

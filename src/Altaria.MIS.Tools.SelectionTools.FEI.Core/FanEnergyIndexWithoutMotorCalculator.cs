@@ -15,8 +15,6 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
 
 		public FanEnergyIndexWithoutMotorCalculator(FanEnergyIndexWithoutMotorInputs inputs) : base(inputs)
 		{
-			UnitValues = new UnitConstants();
-
 			// The unit constants decide how flow, pressure and the basis-power divisor are
 			// interpreted; inputs must match Input.IsInchPoundUnit.
 			UnitValues = FanEnergyIndexConstants.GetUnitConstants(Input.IsInchPoundUnit);
@@ -81,9 +79,7 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
 		private double CalculateFanTransmissionEfficiencyReference(string transmissionType, double transmissionEfficiency)
 		{
 			// Only the exact, case-sensitive text "Direct Drive" gives 1; a null value throws.
-			var fanTransmissionEfficiencyReference = transmissionType.Equals("Direct Drive") ? FanEnergyIndexConstants.DirectDriveEfficiency : transmissionEfficiency;
-
-			return fanTransmissionEfficiencyReference;
+			return transmissionType.Equals("Direct Drive") ? FanEnergyIndexConstants.DirectDriveEfficiency : transmissionEfficiency;
 		}
 
 		private double CalculateDefaultMotorOutputPower(double shaftPower, double transmissionEfficiency)
