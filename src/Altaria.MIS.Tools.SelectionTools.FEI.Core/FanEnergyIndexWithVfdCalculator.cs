@@ -326,13 +326,13 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
         private double CalculateMotorVfdEfficiency(double motorNominalEfficiency, 
             double motorVfdCoefficientG, 
             double motorVfdCoefficientH, 
-            double motorLoadRadio,
+            double motorLoadRatio,
             double motorVfdCoefficientI)
         {
             // Calculate motor vfd efficiency
             return motorNominalEfficiency *
-                (motorVfdCoefficientG * motorLoadRadio / (motorVfdCoefficientH + motorLoadRadio) +
-                 motorVfdCoefficientI * Math.Pow(motorLoadRadio, 2));
+                (motorVfdCoefficientG * motorLoadRatio / (motorVfdCoefficientH + motorLoadRatio) +
+                 motorVfdCoefficientI * Math.Pow(motorLoadRatio, 2));
         }
 
         /// <summary>
@@ -345,20 +345,20 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
             return Math.Ceiling(motorQuantity / vfdQuantity);
         }
 
-        private double CalculateVfdEfficiency(double coefficientD, double vfdLoadRadio, double coefficientE, double coefficientF)
+        private double CalculateVfdEfficiency(double coefficientD, double vfdLoadRatio, double coefficientE, double coefficientF)
         {
             // Calculate vfd efficiency
-            return coefficientD * vfdLoadRadio / (coefficientE + vfdLoadRadio) +
-                coefficientF * vfdLoadRadio;
+            return coefficientD * vfdLoadRatio / (coefficientE + vfdLoadRatio) +
+                coefficientF * vfdLoadRatio;
         }
 
         /// <summary>
         /// The drive load counts every motor it carries and divides the motor output by motor
         /// efficiency to get the motor input power.
         /// </summary>
-        private double CalculateVfdLoadRadio(double motorsVfd, double motorOutputPower, double motorVfdEfficiency, double vfdPower)
+        private double CalculateVfdLoadRatio(double motorsVfd, double motorOutputPower, double motorVfdEfficiency, double vfdPower)
         {
-            // Calculate vfd load radio
+            // Calculate vfd load ratio
             return motorsVfd * motorOutputPower / (motorVfdEfficiency * vfdPower);
         }
 
@@ -463,11 +463,11 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
             // Call method to get motorsVfd
             double motorsVfd = CalculateMotorsVfd(Input.QuantityMotors, Input.VfdQuantity);
 
-            // Call method to get vfd load radio
-            double vfdLoadRadio = CalculateVfdLoadRadio(motorsVfd, motorOutputPowerHm, motorVfdEfficiency, Input.VfdPower);
+            // Call method to get vfd load ratio
+            double vfdLoadRatio = CalculateVfdLoadRatio(motorsVfd, motorOutputPowerHm, motorVfdEfficiency, Input.VfdPower);
 
             // Call method to get vfd efficiency
-            double vfdEfficiency = CalculateVfdEfficiency(vfdCoefficientD, vfdLoadRadio, vfdCoefficientE, vfdCoefficientF);
+            double vfdEfficiency = CalculateVfdEfficiency(vfdCoefficientD, vfdLoadRatio, vfdCoefficientE, vfdCoefficientF);
 
             // Call method to get vfd and motor efficiency
             double vfdAndMotorEfficiency = CalculateVfdAndMotorEfficiency(motorVfdEfficiency, vfdEfficiency);
@@ -517,7 +517,7 @@ namespace Altaria.MIS.Tools.SelectionTools.FEI.Core
             output.VfdCoefficientG = vfdCoefficientG;
             output.MotorVfdEfficiency = motorVfdEfficiency;
             output.MotorVfd = motorsVfd;
-            output.VfdLoadRadio = vfdLoadRadio;
+            output.VfdLoadRadio = vfdLoadRatio;
             output.VfdEfficiency = vfdEfficiency;
             output.VfdAndMotorEfficiency = vfdAndMotorEfficiency;
             output.FanEnergyPowerVfd = fanEnergyPowerVfd;
