@@ -322,23 +322,23 @@ namespace Altaria.MIS.Tools.FanSelection.DesktopApp.ViewModels
         private void ReloadVfdQuantities()
         {
             VfdQuantityCollection.Clear();
-            var multiplechOfTimes = _inputs.Quantity;
-            var divisorsOfM = new List<int>();
-            // Test every integer up to m to see if it's a divisor of m
-            for (int k = 1; k <= multiplechOfTimes; k++)
+            var fanQuantity = _inputs.Quantity;
+            var divisors = new List<int>();
+            // Test every integer up to the fan quantity to see if it divides it
+            for (int k = 1; k <= fanQuantity; k++)
             {
-                if (multiplechOfTimes % k != 0) continue;
+                if (fanQuantity % k != 0) continue;
 
                 // If multiple is perfectly divisible, then rounded answer will be the same as unrounded
-                var unroundedAnswer = (double)multiplechOfTimes / k;
+                var unroundedAnswer = (double)fanQuantity / k;
                 // AwayFromZero is used to compensate for floating point representation, which might
                 // cause 15.0000000008652 to round the wrong way towards a number
                 var roundedAnswer = Math.Round(unroundedAnswer, 0, MidpointRounding.AwayFromZero);
 
                 // Found a divisor
-                divisorsOfM.Add((int)roundedAnswer);
+                divisors.Add((int)roundedAnswer);
             }
-            VfdQuantityCollection.AddRange(divisorsOfM.OrderBy(x => x));
+            VfdQuantityCollection.AddRange(divisors.OrderBy(x => x));
             // The smallest count, always 1 when Quantity is positive, becomes the default and
             // cascades into the VFD power list.
             SelectedVfdQuantity = VfdQuantityCollection.FirstOrDefault();

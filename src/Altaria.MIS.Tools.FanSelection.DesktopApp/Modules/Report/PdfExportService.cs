@@ -1,7 +1,5 @@
 using Altaria.MIS.Tools.FanSelection.DesktopApp.Modules.Shared;
 
-using static Altaria.MIS.Tools.FanSelection.DesktopApp.Modules.Shared.ReportGenerator<Altaria.MIS.Tools.FanSelection.DesktopApp.Modules.Shared.FanSelectionData>;
-
 namespace Altaria.MIS.Tools.FanSelection.DesktopApp.Modules.Report
 {
     /// <summary>
@@ -26,12 +24,10 @@ namespace Altaria.MIS.Tools.FanSelection.DesktopApp.Modules.Report
 
             // The chart's embedded data in the detail template is updated from DesignSpec first,
             // and the returned stream is then filled as the detail template.
-            var chartImage = EmbeddedChartDataEditor.UpdateFanCurve(
-                GetWordTemplatePath(SharedTemplateNames.SelectionFanDetail),
-                data.DesignSpec );
-
             // The detail stream is disposed only after all template work in this block ends.
-            using( var detailTemplateStream = chartImage )
+            using( var detailTemplateStream = EmbeddedChartDataEditor.UpdateFanCurve(
+                GetWordTemplatePath(SharedTemplateNames.SelectionFanDetail),
+                data.DesignSpec ) )
             {
                 var detailTemplateDoc =
                     ImportDocument(

@@ -71,11 +71,11 @@ namespace Altaria.MIS.Tools.FanSelection.DesktopApp.Modules.Shared
 
         protected static void ImportDocument(Document template, object data, bool sectionContinuous)
         {
-            ReportingEngine changeOrderReportEngine = new ReportingEngine( );
+            ReportingEngine reportEngine = new ReportingEngine( );
             // Template tags naming members the data object lacks render empty instead of throwing,
             // which lets one template serve both FanSpec and FanSelectionData.
-            changeOrderReportEngine.Options = ReportBuildOptions.AllowMissingMembers;
-            changeOrderReportEngine.BuildReport(template, data);
+            reportEngine.Options = ReportBuildOptions.AllowMissingMembers;
+            reportEngine.BuildReport(template, data);
 
             if( sectionContinuous )
             {
