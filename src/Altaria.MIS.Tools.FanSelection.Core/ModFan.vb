@@ -153,7 +153,7 @@ Module ModFan
             SRA = (4005 * PWV / (CFM * 100)) ^ 2 * SP * (0.0749 / Density)
             flag = SPfan - SRA
             loopexit = loopexit + 1
-            If loopexit > 50 Then GoTo Crazyv
+            If loopexit > 50 Then GoTo ConvergenceFailed
             If Not (Abs(flag) > 0.0001) Then
                 Exit Do
             End If
@@ -184,16 +184,15 @@ Module ModFan
             ANH(minindex) * (X(minindex + 1) - X(minindex)) / 6) *
             (X1 - X(minindex))
 
-        Dim temp As Double = tpl + tpr + t4l + t4r
         ' PWV 100 gives 1.0 and PWV 120 gives 0.99.
         SCF = 1.05 - 0.0005 * PWV
-        HP = temp
+        HP = tpl + tpr + t4l + t4r
         HPa = ((Nc / TESTRPM) ^ 3) *
            (Density / 0.0749) * HP * (SCF ^ 3) * (PWV / 100.0)
         ' 6356 converts cfm times inches of water to horsepower.
         SEa = CFM * PS / (6356.0 * HPa)
         Exit Sub
-Crazyv:
+ConvergenceFailed:
         FFAIL = True
 
 
@@ -213,7 +212,6 @@ Crazyv:
         Dim tpl, tpr As Double
         Dim SU, SL As Double
         Dim Y, flag As Double
-        Dim temp As Double
 
         FFAIL = False
         Nc = 0
@@ -289,7 +287,7 @@ Crazyv:
             ' SRA comes from the caller and is not recomputed during the search.
             flag = (4005 / X1) ^ 2 * RHS - SRA
             loopexit = loopexit + 1
-            If loopexit > 50 Then GoTo Crazy1
+            If loopexit > 50 Then GoTo ConvergenceFailed
             If Not (Abs(flag) > 0.0001) Then
                 Exit Do
             End If
@@ -318,16 +316,15 @@ Crazyv:
         ANH(minindex) * (X(minindex + 1) - X(minindex)) / 6) *
             (X1 - X(minindex))
 
-        temp = tpl + tpr + t4l + t4r
         ' For example, CFM 10000, X1 8000 and TESTRPM 1000 give Nc 1250.
         Nc = CFM / X1 * TESTRPM
-        HP = temp
+        HP = tpl + tpr + t4l + t4r
         ' SCF is read as already set; this routine does not compute it.
         HPa = ((Nc / TESTRPM) ^ 3) *
               (Density / 0.0749) * HP * (PWV / 100.0) * (SCF ^ 3)
         SEa = CFM * PS * (PWV / 100) / (6356.0 * HPa)
         Exit Sub
-Crazy1:
+ConvergenceFailed:
         FFAIL = True
         Exit Sub
     End Sub
