@@ -6,7 +6,7 @@ Imports System.Math
 Partial Public Class Fan
 #Region "*******Sound Calculation Methods*******"
 
-    Public Sub Soundcalc1(ByVal Driveleter As String, ByVal NCK As Single, ByVal FanType As String, ByVal SRef As Single, ByVal SoundInformationOutlet As Object(), ByVal SoundInformationInlet As Object(), ByVal Dia2 As Single, ByVal FSIZE As Single, ByVal Fan_Quantity As Single)
+    Public Sub Soundcalc1(ByVal DriveLetter As String, ByVal NCK As Single, ByVal FanType As String, ByVal SRef As Single, ByVal SoundInformationOutlet As Object(), ByVal SoundInformationInlet As Object(), ByVal Dia2 As Single, ByVal FSIZE As Single, ByVal Fan_Quantity As Single)
 
         Dim K As Integer
         Dim M As Integer

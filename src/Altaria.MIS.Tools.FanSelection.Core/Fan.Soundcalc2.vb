@@ -3,7 +3,7 @@ Imports System.Math
 Partial Public Class Fan
 
     '=====================================================================
-    Sub Soundcalc2(ByVal Driveleter As String, ByVal NCK As Single, ByVal FanType As String, ByVal SRef As Single, ByVal SoundInformationOutlet() As Object, ByVal SoundInformationInlet() As Object, ByVal Dia2 As Single, ByVal FSIZE As Single, ByVal Fan_Quantity As Single)
+    Sub Soundcalc2(ByVal DriveLetter As String, ByVal NCK As Single, ByVal FanType As String, ByVal SRef As Single, ByVal SoundInformationOutlet() As Object, ByVal SoundInformationInlet() As Object, ByVal Dia2 As Single, ByVal FSIZE As Single, ByVal Fan_Quantity As Single)
 
         Dim Fc As Single, SPLR(30) As Object
         Dim SPLL(30) As Object

@@ -2,7 +2,7 @@ Imports Altaria.MIS.Tools.FanSelection.Data
 Imports Altaria.MIS.Tools.FanSelection.Data.[Shared]
 
 Partial Public Class Fan
-	Public Sub Soundcalc3(ByVal Driveleter As String, ByVal NCK As Single, ByVal FanType As String, ByVal SRef As Single, ByVal SoundInformationOutlet() As Object,
+	Public Sub Soundcalc3(ByVal DriveLetter As String, ByVal NCK As Single, ByVal FanType As String, ByVal SRef As Single, ByVal SoundInformationOutlet() As Object,
 						ByVal SoundInformationInlet() As Object, ByVal Dia2 As Single, ByVal FSIZE As Single, ByVal Fan_Quantity As Single)
 		Dim SPPT(30) As Object                   'Array containing Total SPL per octave
 		Dim SPPTA(30) As Object                  'Array containing Total SPL per octave

@@ -5,7 +5,7 @@ Partial Public Class Fan
     ''' Fills SoundInformationOutlet and ModFan.PSWL/PSWLOutlet with rounded levels, one per group
     ''' of three bands. SoundInformationInlet, SRef, Dia2 and Fan_Quantity are not read here.
     ''' </summary>
-    Public Sub Soundcalc4(ByVal Driveleter As String, ByVal NCK As Single, ByVal FanType As String, ByVal SRef As Single, ByVal SoundInformationOutlet() As Object, ByVal SoundInformationInlet() As Object, ByVal Dia2 As Single, ByVal FSIZE As Single, ByVal Fan_Quantity As Single)
+    Public Sub Soundcalc4(ByVal DriveLetter As String, ByVal NCK As Single, ByVal FanType As String, ByVal SRef As Single, ByVal SoundInformationOutlet() As Object, ByVal SoundInformationInlet() As Object, ByVal Dia2 As Single, ByVal FSIZE As Single, ByVal Fan_Quantity As Single)
 
         Dim INoiseFactor As Single
         Dim BladeUF() As Object

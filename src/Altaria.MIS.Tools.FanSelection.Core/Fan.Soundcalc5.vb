@@ -1,7 +1,7 @@
 Imports Altaria.MIS.Tools.FanSelection.Data.[Shared]
 Imports System.Math
 Partial Public Class Fan
-    Public Sub Soundcalc5(ByVal Driveleter As String, ByVal NCK As Single, ByVal FanType As String, ByVal SRef As Single, ByVal SoundInformationOutlet() As Object, ByVal SoundInformationInlet() As Object, ByVal Dia2 As Single, ByVal FSIZE As Single, ByVal Fan_Quantity As Single)
+    Public Sub Soundcalc5(ByVal DriveLetter As String, ByVal NCK As Single, ByVal FanType As String, ByVal SRef As Single, ByVal SoundInformationOutlet() As Object, ByVal SoundInformationInlet() As Object, ByVal Dia2 As Single, ByVal FSIZE As Single, ByVal Fan_Quantity As Single)
         Dim i As Integer
         Dim I_MASK As Integer
         Dim J As Integer

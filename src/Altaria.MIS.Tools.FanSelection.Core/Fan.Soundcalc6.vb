@@ -2,7 +2,7 @@ Imports Altaria.MIS.Tools.FanSelection.Data.Shared
 
 Partial Public Class Fan
 
-    Public Sub Soundcalc6(Driveleter As String, NCK As Single, FanType As String, SRef As Single, ByVal SoundInformationOutlet() As Object, ByVal SoundInformationInlet() As Object, ByVal Dia2 As Single, FSIZE As Single, Fan_Quantity As Single)
+    Public Sub Soundcalc6(DriveLetter As String, NCK As Single, FanType As String, SRef As Single, ByVal SoundInformationOutlet() As Object, ByVal SoundInformationInlet() As Object, ByVal Dia2 As Single, FSIZE As Single, Fan_Quantity As Single)
 
         'Dia2 - Diameter w/ fan blade size code ( i.e., 20 vs. 22 etc., )
 

@@ -3,7 +3,7 @@ Imports Altaria.MIS.Tools.FanSelection.Data
 Imports Altaria.MIS.Tools.FanSelection.Data.Shared
 
 Partial Public Class Fan
-    Sub Soundcalc8(Driveleter As String, NCK As Single, FanType As String, SRef As Single, ByVal SoundInformationOutlet() As Object, ByVal SoundInformationInlet() As Object, Dia2 As Single, FSIZE As Single, Fan_Quantity As Single)
+    Sub Soundcalc8(DriveLetter As String, NCK As Single, FanType As String, SRef As Single, ByVal SoundInformationOutlet() As Object, ByVal SoundInformationInlet() As Object, Dia2 As Single, FSIZE As Single, Fan_Quantity As Single)
         Dim I As Integer
         Dim XX As Single
         Dim Silencer As Single
@@ -21,9 +21,9 @@ Partial Public Class Fan
         Px = PS
 
         If Trim(Dir$("C:\ACE\DATA\FILEPATH.FIL")) <> "" Then
-            Call File.WriteAllText("C:\ACE\DATA\FILEPATH.FIL", Driveleter)
+            Call File.WriteAllText("C:\ACE\DATA\FILEPATH.FIL", DriveLetter)
         Else
-            Driveleter = "C"
+            DriveLetter = "C"
         End If
 
         Dim O5rs As Recordset
@@ -271,7 +271,7 @@ Partial Public Class Fan
             O5rs.MoveNext()
         Loop
     End Sub
-    Sub FanSelect(Driveleter As String, Fan2 As Object, ByVal FanInformation(,) As Object)
+    Sub FanSelect(DriveLetter As String, FanSelection As Object, ByVal FanInformation(,) As Object)
         Dim counter1 As Integer
         Dim Stra As String
         Dim IV As Integer = 0
@@ -396,7 +396,7 @@ Partial Public Class Fan
                     ' Fixed spacing keeps the columns of the listed text aligned; FanInformation
                     ' holds the same fields in columns 0 to 11 of row IV.
                     Stra = " " & FSIZE & "     " & WorkRPM & "      " & WorkGC & "     " & WorkHP & "   " & WorkBHP & "   " & WorkSE & "      " & GC2 & "      " & WorkPWL
-                    Fan2(IV) = Stra
+                    FanSelection(IV) = Stra
                     FanInformation(IV, 0) = rs("PK")
                     FanInformation(IV, 1) = FSIZE
                     FanInformation(IV, 2) = Test
@@ -410,8 +410,8 @@ Partial Public Class Fan
                     FanInformation(IV, 9) = rs("type")
                     FanInformation(IV, 10) = WorkPWL
                     FanInformation(IV, 11) = rs("model")
-                    ' IV counts only listed fans, so Fan2 and FanInformation need room for every
-                    ' fan that passes.
+                    ' IV counts only listed fans, so FanSelection and FanInformation need room for
+                    ' every fan that passes.
                     IV = IV + 1
                 End If
             End If

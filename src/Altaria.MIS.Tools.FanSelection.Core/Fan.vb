@@ -20,7 +20,7 @@ Partial Public Class Fan
         ShowMessage(message, code, "ELI Fan Selection")
     End Sub
 
-    Public Sub FanRate(Driveleter As String, Fan2 As Object, FanInformation As Object(,))
+    Public Sub FanRate(DriveLetter As String, FanSelection As Object, FanInformation As Object(,))
         Dir("C:\ACE\DATA\FILEPATH.FIL", vbNormal)
         Dim rst As [Shared].Recordset = GetRecordset("select * from fandat_s")
         Dim Radb As Single, Radd As Single
@@ -73,8 +73,8 @@ Partial Public Class Fan
         Dim Fc1 As Single
         SRA = ((4005 / CFM) ^ 2 * SP * (0.0749 / Density))
         If size <> 0 Then
-            ' Both bounds are inclusive. Outside them the sub ends without a message and Fan2
-            ' stays empty.
+            ' Both bounds are inclusive. Outside them the sub ends without a message and
+            ' FanSelection stays empty.
             If Not (Radb > SRCalc Or Radd < SRCalc) Then
                 ' Apostrophes are doubled so the type stays one SQL literal. REF is inserted
                 ' unquoted as a number.
@@ -149,7 +149,7 @@ Partial Public Class Fan
                         L5 = Trim(Str(Fc1))
                     End If
                     Dim L6 As String = Format(Int(PWV), "###")
-                    Fan2(0) = " " & FSIZE & "     " & L1 & "      " & L4 & "     " & L2 & "   " & L5 & "   " & L3 & "      " & FanSpeedClass & "      " & L6
+                    FanSelection(0) = " " & FSIZE & "     " & L1 & "      " & L4 & "     " & L2 & "   " & L5 & "   " & L3 & "      " & FanSpeedClass & "      " & L6
                     ' rst is still on the matched fandat_s row, so PK, type and model come
                     ' from it.
                     FanInformation(0, 0) = rst.Item("PK")
@@ -173,7 +173,7 @@ Partial Public Class Fan
             End If
         End If
     End Sub
-    Public Function FAN(Driveleter As String, CFMInput As Single, TSPInput As Single, OperatingTempInput As Single, AltitudeInput As Single, WheelMatInput As String, FanTypeInput As String, FanModelInput As String, FanSpeedInput As String, PerWidthInput As String, InletVanesInput As String, SoundInput As String, FanInformation As Object(,), FanQty As Single) As Object
+    Public Function FAN(DriveLetter As String, CFMInput As Single, TSPInput As Single, OperatingTempInput As Single, AltitudeInput As Single, WheelMatInput As String, FanTypeInput As String, FanModelInput As String, FanSpeedInput As String, PerWidthInput As String, InletVanesInput As String, SoundInput As String, FanInformation As Object(,), FanQty As Single) As Object
         Dim FanSelection(200) As Object
         PS = TSPInput
         SP = TSPInput
@@ -283,10 +283,10 @@ Partial Public Class Fan
         ' "SELECT" in any case runs a full selection. Otherwise the input is the size looked
         ' up in fandat_s.
         If Trim(UCase(FanModelInput)) = "SELECT" Then
-            Call FanSelect(Driveleter, FanSelection, FanInformation)
+            Call FanSelect(DriveLetter, FanSelection, FanInformation)
             FAN = FanSelection
         Else
-            Call FanRate(Driveleter, FanSelection, FanInformation)
+            Call FanRate(DriveLetter, FanSelection, FanInformation)
             FAN = FanSelection
         End If
     End Function
@@ -298,7 +298,7 @@ Partial Public Class Fan
         FNL = Log(X) / Log(10)
     End Function
 
-    Public Sub SoundCalc(Driveleter As String, InletSound As String, NCK As Single, FanType As String, SRef As Single,
+    Public Sub SoundCalc(DriveLetter As String, InletSound As String, NCK As Single, FanType As String, SRef As Single,
                           SI_Outlet() As Object, SI_Inlet() As Object, Dia2 As Single, Fan_Size As Single,
                           RefDiaElite As Single, RefDiaElite2 As Single, RefDiaElite3 As Single, Fan_Quantity As Single)
 
@@ -314,24 +314,24 @@ Partial Public Class Fan
         ' ELPF and QF match in any case here, but "Optiline HE" and the inlet branch below
         ' need exact case.
         If UCase(Trim(FanType)) = "ELPF" Then
-            Call Soundcalc2(Driveleter, NCK, FanType, SRef, SI_Outlet, SI_Inlet, Dia2, Fan_Size, Fan_Quantity)
+            Call Soundcalc2(DriveLetter, NCK, FanType, SRef, SI_Outlet, SI_Inlet, Dia2, Fan_Size, Fan_Quantity)
         ElseIf UCase(Trim(FanType)) = "QF" Then
-            Call Soundcalc4(Driveleter, NCK, FanType, SRef, SI_Outlet, SI_Inlet, Dia2, Fan_Size, Fan_Quantity)
+            Call Soundcalc4(DriveLetter, NCK, FanType, SRef, SI_Outlet, SI_Inlet, Dia2, Fan_Size, Fan_Quantity)
         ElseIf Trim(FanType) = "Optiline HE" Then
-            Call Soundcalc7(Driveleter, NCK, FanType, SRef, SI_Outlet, SI_Inlet, Dia2, Fan_Size, Fan_Quantity)
+            Call Soundcalc7(DriveLetter, NCK, FanType, SRef, SI_Outlet, SI_Inlet, Dia2, Fan_Size, Fan_Quantity)
         End If
         ' InletSound must be exactly "YES". Optiline HE inlet sound reads its own table.
         If InletSound = "YES" Then
             If Trim(FanType) = "ELPF" Then
                 If Trim(FanType) = "ELPF" Then
-                    Call Soundcalc5(Driveleter, NCK, FanType, SRef, SI_Outlet, SI_Inlet, Dia2, Fan_Size, Fan_Quantity)
+                    Call Soundcalc5(DriveLetter, NCK, FanType, SRef, SI_Outlet, SI_Inlet, Dia2, Fan_Size, Fan_Quantity)
                 Else
-                    Call Soundcalc3(Driveleter, NCK, FanType, SRef, SI_Outlet, SI_Inlet, Dia2, Fan_Size, Fan_Quantity)
+                    Call Soundcalc3(DriveLetter, NCK, FanType, SRef, SI_Outlet, SI_Inlet, Dia2, Fan_Size, Fan_Quantity)
                 End If
             ElseIf Trim(FanType) = "QF" Then
-                Call Soundcalc6(Driveleter, NCK, FanType, SRef, SI_Outlet, SI_Inlet, Dia2, Fan_Size, Fan_Quantity)
+                Call Soundcalc6(DriveLetter, NCK, FanType, SRef, SI_Outlet, SI_Inlet, Dia2, Fan_Size, Fan_Quantity)
             ElseIf Trim(FanType) = "Optiline HE" Then
-                Call Soundcalc8(Driveleter, NCK, FanType, SRef, SI_Outlet, SI_Inlet, Dia2, Fan_Size, Fan_Quantity)
+                Call Soundcalc8(DriveLetter, NCK, FanType, SRef, SI_Outlet, SI_Inlet, Dia2, Fan_Size, Fan_Quantity)
             End If
         End If
     End Sub
