@@ -273,25 +273,24 @@ Partial Public Class Fan
     End Sub
     Sub FanSelect(DriveLetter As String, FanSelection As Object, ByVal FanInformation(,) As Object)
         Dim counter1 As Integer
-        Dim Stra As String
         Dim IV As Integer = 0
         VIVMKR = 0
-        Dim JKK As Single
+        Dim Absorbed As Single
         Dim rs As Recordset
         Dim rs2 As Recordset
         Dim Classi_rpm As Single, Classii_rpm As Single, Classiii_rpm As Single
         Dim SRMIN As Single, SRMAX As Single
         Dim DATPTS As Integer
-        Dim GC2 As String
-        Dim RPMG As Object
-        Dim XX As Single
-        Dim JL As Single
+        Dim FanSpeedClass As String
+        Dim FanSpeedLimit As Object
+        Dim QK As Single
+        Dim SRCalc As Single
         ' Worked value: CFM 8010, SP 2 and density 0.0749 give 0.25 × 2 × 1 = 0.5; only fans whose
         ' SR_Min to SR_Max range holds it are read, smallest Dia first.
-        JL = (4005 / CFM) ^ 2 * SP * (0.0749 / density)
+        SRCalc = (4005 / CFM) ^ 2 * SP * (0.0749 / density)
         SRA = ((4005 / CFM) ^ 2) * SP * (0.0749 / density)
 
-        rs = GetRecordset(String.Format("select * from fandat_s where SR_Min<={0} and SR_Max>={1} and [model type] = '{2}' and Active='Yes' order by Dia asc", JL, JL, Replace(Trim(FanTypeGlobal), "'", "''")))
+        rs = GetRecordset(String.Format("select * from fandat_s where SR_Min<={0} and SR_Max>={1} and [model type] = '{2}' and Active='Yes' order by Dia asc", SRCalc, SRCalc, Replace(Trim(FanTypeGlobal), "'", "''")))
 
         'fan parameters will need to be read from the returned fan database records as follows
 
@@ -345,77 +344,74 @@ Partial Public Class Fan
 
                 If FFAIL <> True Then
 
-                    ' A speed above the Class III limit skips the fan through Skipper.
+                    ' A speed above the Class III limit skips the fan through NextFan.
                     If Nc <= Classi_rpm Then
-                        GC2 = "1"
-                        RPMG = Classi_rpm
+                        FanSpeedClass = "1"
+                        FanSpeedLimit = Classi_rpm
                     ElseIf Nc <= Classii_rpm Then
-                        GC2 = "2"
-                        RPMG = Classii_rpm
+                        FanSpeedClass = "2"
+                        FanSpeedLimit = Classii_rpm
                     ElseIf Nc <= Classiii_rpm Then
-                        GC2 = "3"
-                        RPMG = Classiii_rpm
+                        FanSpeedClass = "3"
+                        FanSpeedLimit = Classiii_rpm
                     Else
-                        GoTo skipper
+                        GoTo NextFan
                     End If
-                    ' JKK grows HPa by a fraction that depends only on HPa; HPa 1 gives XX about
-                    ' 0.0947 and JKK about 1.095. HPa must be above zero for the divisions and
-                    ' Log.
-                    XX = 0.0393617 + (0.13309 / HPa) - (0.0778 / (HPa * Math.Sqrt(HPa))) - (0.0105 * (Math.Log(HPa) / HPa ^ 2))
-                    JKK = (1 + XX) * HPa
-                    Dim Test As Object
-                    Dim Test2 As Object
-                    Dim Test3 As Object
-                    Dim Test4 As Object
+                    ' Absorbed grows HPa by a fraction that depends only on HPa; HPa 1 gives QK
+                    ' about 0.0947 and Absorbed about 1.095. HPa must be above zero for the
+                    ' divisions and Log.
+                    QK = 0.0393617 + (0.13309 / HPa) - (0.0778 / (HPa * Math.Sqrt(HPa))) - (0.0105 * (Math.Log(HPa) / HPa ^ 2))
+                    Absorbed = (1 + QK) * HPa
+                    Dim RPMText As Object
+                    Dim HPText As Object
+                    Dim SEText As Object
 
-                    Test = Format(Nc, "#####")
-                    Test2 = Format(Nc, "#####")
-                    Test3 = Format(HPa, "####.00")
-                    Test4 = Format(SEa * 100, "###.0")
-                    Dim Test5 As Single
-                    ' Test5 is Single, so the formatted text is turned back into a number rounded
+                    RPMText = Format(Nc, "#####")
+                    HPText = Format(HPa, "####.00")
+                    SEText = Format(SEa * 100, "###.0")
+                    Dim DriveHP As Single
+                    ' DriveHP is Single, so the formatted text is turned back into a number rounded
                     ' to two places.
-                    Test5 = Format(Val(JKK), "####.##")
+                    DriveHP = Format(Val(Absorbed), "####.##")
                     Dim WorkRPM As String
-                    WorkRPM = Trim(Str(Test2))
+                    WorkRPM = Trim(Str(RPMText))
                     Dim WorkHP As String
-                    WorkHP = Trim(Str(Test3))
+                    WorkHP = Trim(Str(HPText))
                     Dim WorkSE As String
-                    WorkSE = Trim(Str(Test4))
-                    Dim WorkGC As String
-                    WorkGC = Trim(Str(RPMG))
+                    WorkSE = Trim(Str(SEText))
+                    Dim WorkMaxRPM As String
+                    WorkMaxRPM = Trim(Str(FanSpeedLimit))
                     Dim WorkBHP As String
                     If DrMkr = 1 Then
                         WorkBHP = "       "
                     Else
-                        WorkBHP = Trim(Str(Test5))
+                        WorkBHP = Trim(Str(DriveHP))
                     End If
                     FSIZE = Trim(FSIZE)
-                    Dim WorkPWL As String
-                    WorkPWL = Format(Int(PWV), "###")
+                    Dim WorkWidth As String
+                    WorkWidth = Format(Int(PWV), "###")
                     ' Fixed spacing keeps the columns of the listed text aligned; FanInformation
                     ' holds the same fields in columns 0 to 11 of row IV.
-                    Stra = " " & FSIZE & "     " & WorkRPM & "      " & WorkGC & "     " & WorkHP & "   " & WorkBHP & "   " & WorkSE & "      " & GC2 & "      " & WorkPWL
-                    FanSelection(IV) = Stra
+                    FanSelection(IV) = " " & FSIZE & "     " & WorkRPM & "      " & WorkMaxRPM & "     " & WorkHP & "   " & WorkBHP & "   " & WorkSE & "      " & FanSpeedClass & "      " & WorkWidth
                     FanInformation(IV, 0) = rs("PK")
                     FanInformation(IV, 1) = FSIZE
-                    FanInformation(IV, 2) = Test
-                    FanInformation(IV, 3) = Test2
-                    FanInformation(IV, 4) = GC2
-                    FanInformation(IV, 5) = RPMG
-                    FanInformation(IV, 6) = Test3
-                    If Trim(Test5) = "" Then Test5 = 0
-                    FanInformation(IV, 7) = Test5
-                    FanInformation(IV, 8) = Test4
+                    FanInformation(IV, 2) = RPMText
+                    FanInformation(IV, 3) = RPMText
+                    FanInformation(IV, 4) = FanSpeedClass
+                    FanInformation(IV, 5) = FanSpeedLimit
+                    FanInformation(IV, 6) = HPText
+                    If Trim(DriveHP) = "" Then DriveHP = 0
+                    FanInformation(IV, 7) = DriveHP
+                    FanInformation(IV, 8) = SEText
                     FanInformation(IV, 9) = rs("type")
-                    FanInformation(IV, 10) = WorkPWL
+                    FanInformation(IV, 10) = WorkWidth
                     FanInformation(IV, 11) = rs("model")
                     ' IV counts only listed fans, so FanSelection and FanInformation need room for
                     ' every fan that passes.
                     IV = IV + 1
                 End If
             End If
-Skipper:
+NextFan:
             rs.MoveNext()
         Loop
     End Sub

@@ -23,26 +23,26 @@ Partial Public Class Fan
     Public Sub FanRate(DriveLetter As String, FanSelection As Object, FanInformation As Object(,))
         Dir("C:\ACE\DATA\FILEPATH.FIL", vbNormal)
         Dim rst As [Shared].Recordset = GetRecordset("select * from fandat_s")
-        Dim Radb As Single, Radd As Single
+        Dim SRMIN As Single, SRMAX As Single
         If (String.Format("{0}", InletVanesGlobal) = "Yes") Then
             VIVMKR = 1
         Else
             VIVMKR = 0
         End If
-        Dim Fsc As Integer
-        Dim size As Integer = 0
+        Dim DATPTS As Integer
+        Dim SizeFound As Integer = 0
         rst.MoveFirst()
         Dim RC1 As Single
         Dim RC2 As Single
         Dim RC3 As Single
         While (Not rst.Eof)
-            ' The first row matching both size and type wins. If none match, size stays 0 and
-            ' nothing is reported.
+            ' The first row matching both size and type wins. If none match, SizeFound stays 0
+            ' and nothing is reported.
             If rst.Item("FanSize") = Trim(FanSizeGlobal) And rst.Item("model type") = Trim(FanTypeGlobal) Then
                 TESTRPM = rst.Item("BaseRPM")
-                Radb = rst.Item("SR_min")
-                Radd = rst.Item("SR_max")
-                Fsc = rst.Item("DataPoints")
+                SRMIN = rst.Item("SR_min")
+                SRMAX = rst.Item("SR_max")
+                DATPTS = rst.Item("DataPoints")
                 REF = rst.Item("Ref")
                 DIA = rst.Item("Dia")
                 RefDia = rst.Item("RefDia")
@@ -52,7 +52,7 @@ Partial Public Class Fan
                 RC2 = rst.Item("ClassII_RPM")
                 RC3 = rst.Item("ClassIII_RPM")
                 FSIZE = rst.Item("FanSize")
-                size = 1
+                SizeFound = 1
                 Exit While
             End If
             rst.MoveNext()
@@ -66,16 +66,15 @@ Partial Public Class Fan
         Dim FanSpeedClass As String
         Dim FanSpeedLimit As Object
         Dim Absorbed As Single
-        Dim Nc1 As Object
-        Dim Nksinit As Object
-        Dim trpm As Object
-        Dim thp As Object
-        Dim Fc1 As Single
+        Dim RPMText As Object
+        Dim HPText As Object
+        Dim SEText As Object
+        Dim DriveHP As Single
         SRA = ((4005 / CFM) ^ 2 * SP * (0.0749 / Density))
-        If size <> 0 Then
+        If SizeFound <> 0 Then
             ' Both bounds are inclusive. Outside them the sub ends without a message and
             ' FanSelection stays empty.
-            If Not (Radb > SRCalc Or Radd < SRCalc) Then
+            If Not (SRMIN > SRCalc Or SRMAX < SRCalc) Then
                 ' Apostrophes are doubled so the type stays one SQL literal. REF is inserted
                 ' unquoted as a number.
                 Dim rst1 As [Shared].Recordset = GetRecordset($"select * from fandat_d where [Model type] ='{Replace(Trim(FanTypeGlobal), "'", "''")}' and Ref = {REF} order by CFM desc")
@@ -127,48 +126,47 @@ Partial Public Class Fan
                     Dim QK As Single
                     ' HPa must be positive because of the division and Log. Example: HPa 1
                     ' gives QK 0.0947 and Absorbed 1.0947.
-                    QK = CSng(0.0393617 + 0.13309 / HPa - 0.0778 / (HPa * Sqrt(HPa)) - 0.0105 * (Log(HPa) / (HPa ^ 2)))
+                    QK = 0.0393617 + 0.13309 / HPa - 0.0778 / (HPa * Sqrt(HPa)) - 0.0105 * (Log(HPa) / (HPa ^ 2))
 
-                    Absorbed = CSng((1 + QK) * HPa)
-                    Nc1 = Format(Nc, "#####")
-                    Nksinit = Format(Nc, "#####")
-                    trpm = Format(HPa, "####.00")
-                    thp = Format(SEa * 100, "###.0")
-                    Fc1 = CSng(Format(Val(Absorbed), "####.##"))
+                    Absorbed = (1 + QK) * HPa
+                    RPMText = Format(Nc, "#####")
+                    HPText = Format(HPa, "####.00")
+                    SEText = Format(SEa * 100, "###.0")
+                    DriveHP = Format(Val(Absorbed), "####.##")
 
-                    Dim L1 As String = Trim(Str(Nksinit))
-                    Dim L2 As String = Trim(Str(trpm))
-                    Dim L3 As String = Trim(Str(thp))
-                    Dim L4 As String = Trim(Str(FanSpeedLimit))
-                    Dim L5 As String
+                    Dim WorkRPM As String = Trim(Str(RPMText))
+                    Dim WorkHP As String = Trim(Str(HPText))
+                    Dim WorkSE As String = Trim(Str(SEText))
+                    Dim WorkMaxRPM As String = Trim(Str(FanSpeedLimit))
+                    Dim WorkBHP As String
                     If DrMkr = 1 Then
                         ' For fixed speeds the power column is blank spaces, so the
                         ' fixed-width row keeps its layout.
-                        L5 = "       "
+                        WorkBHP = "       "
                     Else
-                        L5 = Trim(Str(Fc1))
+                        WorkBHP = Trim(Str(DriveHP))
                     End If
-                    Dim L6 As String = Format(Int(PWV), "###")
-                    FanSelection(0) = " " & FSIZE & "     " & L1 & "      " & L4 & "     " & L2 & "   " & L5 & "   " & L3 & "      " & FanSpeedClass & "      " & L6
+                    Dim WorkWidth As String = Format(Int(PWV), "###")
+                    FanSelection(0) = " " & FSIZE & "     " & WorkRPM & "      " & WorkMaxRPM & "     " & WorkHP & "   " & WorkBHP & "   " & WorkSE & "      " & FanSpeedClass & "      " & WorkWidth
                     ' rst is still on the matched fandat_s row, so PK, type and model come
                     ' from it.
                     FanInformation(0, 0) = rst.Item("PK")
                     FanInformation(0, 1) = FSIZE
-                    FanInformation(0, 2) = Nc1
-                    FanInformation(0, 3) = Nksinit
+                    FanInformation(0, 2) = RPMText
+                    FanInformation(0, 3) = RPMText
                     FanInformation(0, 4) = FanSpeedClass
                     FanInformation(0, 5) = FanSpeedLimit
-                    FanInformation(0, 6) = trpm
-                    If Trim(Fc1) = "" Then Fc1 = 0
-                    FanInformation(0, 7) = Fc1
-                    FanInformation(0, 8) = thp
+                    FanInformation(0, 6) = HPText
+                    If Trim(DriveHP) = "" Then DriveHP = 0
+                    FanInformation(0, 7) = DriveHP
+                    FanInformation(0, 8) = SEText
                     FanInformation(0, 9) = rst.Item("type")
-                    FanInformation(0, 10) = L6
+                    FanInformation(0, 10) = WorkWidth
                     FanInformation(0, 11) = rst.Item("model")
                     FanInformation(0, 12) = Format((PS * (0.0749 / Density)), "##.00")
-                    ' L2 is text holding HPa; the product relies on VB's implicit
+                    ' WorkHP is text holding HPa; the product relies on VB's implicit
                     ' string-to-number conversion.
-                    FanInformation(0, 13) = Format((L2 * (0.0749 / Density)), "##.00")
+                    FanInformation(0, 13) = Format((WorkHP * (0.0749 / Density)), "##.00")
                 End If
             End If
         End If
