@@ -416,7 +416,7 @@ NextFan:
         Loop
     End Sub
     Private Shared Function GetRecordset(query As String) As Recordset
-        Return CType(FanDataDb.Instance, Db).GetRecordset(query)
+        Return FanDataDb.Instance.GetRecordset(query)
     End Function
 
 End Class
