@@ -6,7 +6,7 @@ Partial Public Class Fan
     Sub Soundcalc8(DriveLetter As String, NCK As Single, FanType As String, SRef As Single, ByVal SoundInformationOutlet() As Object, ByVal SoundInformationInlet() As Object, Dia2 As Single, FSIZE As Single, Fan_Quantity As Single)
         Dim I As Integer
         Dim XX As Single
-        Dim Silencer As Single
+        Dim BW As Single
         Dim PWLC(30) As Object
         Dim PWLA(30) As Object
         Dim HF1(30) As Object
@@ -26,17 +26,17 @@ Partial Public Class Fan
             DriveLetter = "C"
         End If
 
-        Dim O5rs As Recordset
-        O5rs = GetRecordset("select * from [OCTAVES]")
-        Silencer = 0.085
+        Dim OctavesRS As Recordset
+        OctavesRS = GetRecordset("select * from [OCTAVES]")
+        BW = 0.085
         Dim K As Integer = 1
         Dim IBL As Single
         Dim PS1 As Single
         Dim PS2 As Single
         Dim SNA2 As String
-        Dim UPCFM As Integer
-        Dim LocalCFM As Object = 0
-        Dim RPMNU As Object
+        Dim BladePassAdded As Integer
+        Dim LowerRPM As Object = 0
+        Dim TableRPM As Object
         Dim R1 As Single
         Dim XE As Single
         Dim R2 As Single
@@ -49,8 +49,8 @@ Partial Public Class Fan
         Dim B2 As Single
         Dim X2 As Single
         Dim YM As Single
-        Dim CF2 As Single
-        Dim UF As Single
+        Dim BladePassFreq As Single
+        Dim BladePassPoint As Single
         Dim BLADES As Integer
 
         Dim rs As Recordset = GetRecordset("select distinct RPM from [OptilineHE_inlet-sound] where [Size] = '" & Trim(FSIZE) & "' order by RPM asc")
@@ -58,14 +58,14 @@ Partial Public Class Fan
         rs.MoveFirst()
         Do Until rs.Eof
             If rs("RPM") > Nc Then
-                RPMNU = rs("rpm")
+                TableRPM = rs("rpm")
                 Exit Do
             Else
-                LocalCFM = rs("RPM")
+                LowerRPM = rs("RPM")
                 rs.MoveNext()
                 If rs.Eof Then
                     rs.MovePrevious()
-                    RPMNU = rs("rpm")
+                    TableRPM = rs("rpm")
                     Exit Do
                 End If
             End If
@@ -73,11 +73,11 @@ Partial Public Class Fan
 
         ' Keeps whichever tested speed is nearer to Nc; with tested speeds 800 and 1000 and Nc
         ' 950, 1000 is kept because 150 is not below 50. With none below Nc the lowest is kept.
-        If Nc - LocalCFM < RPMNU - Nc AndAlso LocalCFM > 0 Then RPMNU = LocalCFM
+        If Nc - LowerRPM < TableRPM - Nc AndAlso LowerRPM > 0 Then TableRPM = LowerRPM
         ' Pressure scales with speed squared and diameter squared, so Px is moved onto the tested
         ' speed and reference diameter before the pressure rows are searched.
-        Px = Px * (RPMNU / Nc) ^ 2 * (RefDia3 / DIA) ^ 2
-        rs = GetRecordset("select * from [OptilineHE_inlet-sound] where [Size] = '" & Trim(FSIZE) & "' and RPM = " & RPMNU & " order by PS asc")
+        Px = Px * (TableRPM / Nc) ^ 2 * (RefDia3 / DIA) ^ 2
+        rs = GetRecordset("select * from [OptilineHE_inlet-sound] where [Size] = '" & Trim(FSIZE) & "' and RPM = " & TableRPM & " order by PS asc")
 
         rs.MoveFirst()
         Do Until rs.Eof
@@ -116,41 +116,41 @@ Partial Public Class Fan
         Loop Until I > 24
         BLADES = rs("BLADES")
         ' Blade-pass frequency in Hz; 1200 rpm with 10 blades gives 200.
-        CF2 = rs("RPM") * BLADES / 60
-        UF = 10 * FNL(CF2 / rs("RPM")) + 20
-        UPCFM = 0
+        BladePassFreq = rs("RPM") * BLADES / 60
+        BladePassPoint = 10 * FNL(BladePassFreq / rs("RPM")) + 20
+        BladePassAdded = 0
         I = 1
         II = 1
-        O5rs.MoveFirst()
-        Do Until O5rs.Eof
+        OctavesRS.MoveFirst()
+        Do Until OctavesRS.Eof
             ' Measured levels are taken back to a 1000 rpm, size 20 basis here, and the same terms
             ' are reapplied with Nc and DIA further down.
-            XX = 10 * FNL(1 + (1125 / (3.1416 * O5rs("CF") * Silencer * RefDia3)) ^ 1.88)
-            PWLC(II) = SPL(I) - 40 * FNL(rs("RPM") / 1000) - 70 * FNL(RefDia3 / 20) - 10 * FNL(O5rs("BW")) + XX
-            PWLA(II) = SPLA(I) - 40 * FNL(rs("RPM") / 1000) - 70 * FNL(RefDia3 / 20) - 10 * FNL(O5rs("BW")) + XX
+            XX = 10 * FNL(1 + (1125 / (3.1416 * OctavesRS("CF") * BW * RefDia3)) ^ 1.88)
+            PWLC(II) = SPL(I) - 40 * FNL(rs("RPM") / 1000) - 70 * FNL(RefDia3 / 20) - 10 * FNL(OctavesRS("BW")) + XX
+            PWLA(II) = SPLA(I) - 40 * FNL(rs("RPM") / 1000) - 70 * FNL(RefDia3 / 20) - 10 * FNL(OctavesRS("BW")) + XX
             ' The blade-pass point is inserted only once, before or after the current band
             ' depending on whether it falls below the band centre, and borrows that band's levels;
             ' from then on II runs one ahead of I.
-            If CF2 < O5rs("UF") And UPCFM <> 1 Then
-                If CF2 < O5rs("CF") Then
-                    HF1(II) = UF
-                    HF1(II + 1) = 10 * FNL(O5rs("CF") / rs("RPM")) + 20
+            If BladePassFreq < OctavesRS("UF") And BladePassAdded <> 1 Then
+                If BladePassFreq < OctavesRS("CF") Then
+                    HF1(II) = BladePassPoint
+                    HF1(II + 1) = 10 * FNL(OctavesRS("CF") / rs("RPM")) + 20
                     PWLC(II + 1) = PWLC(II)
                     PWLA(II + 1) = PWLA(II)
                 Else
-                    HF1(II) = 10 * FNL(O5rs("CF") / rs("RPM")) + 20
-                    HF1(II + 1) = UF
+                    HF1(II) = 10 * FNL(OctavesRS("CF") / rs("RPM")) + 20
+                    HF1(II + 1) = BladePassPoint
                     PWLC(II + 1) = PWLC(II)
                     PWLA(II + 1) = PWLA(II)
                 End If
                 II = II + 1
-                UPCFM = 1
+                BladePassAdded = 1
             Else
-                HF1(II) = 10 * FNL(O5rs("CF") / rs("RPM")) + 20
+                HF1(II) = 10 * FNL(OctavesRS("CF") / rs("RPM")) + 20
             End If
             II = II + 1
             I = I + 1
-            O5rs.MoveNext()
+            OctavesRS.MoveNext()
         Loop
         Y1 = 0.0
         Y2 = 0.0
@@ -190,13 +190,13 @@ Partial Public Class Fan
         PWLC(0) = PWLC(1)
         PWLA(0) = PWLA(1)
         XQ = 0
-        O5rs.MoveFirst()
-        Do Until O5rs.Eof
+        OctavesRS.MoveFirst()
+        Do Until OctavesRS.Eof
             ' Target positions use the actual speed Nc while HF1 used the tested speed, which
             ' shifts the spectrum along the speed-normalised axis.
-            HF2(XQ) = 10 * FNL(O5rs("CF") / Nc) + 20
+            HF2(XQ) = 10 * FNL(OctavesRS("CF") / Nc) + 20
             XQ = XQ + 1
-            O5rs.MoveNext()
+            OctavesRS.MoveNext()
         Loop
         If HF2(0) > HF1(1) And HF2(1) < HF1(2) Then
             XQ = 2
@@ -244,16 +244,15 @@ Partial Public Class Fan
         ' PS2 gives a value above 1.
         IBL = (PS1 - Px) / (PS1 - PS2)
         XQ = 0
-        O5rs.MoveFirst()
-        Do Until O5rs.Eof
+        OctavesRS.MoveFirst()
+        Do Until OctavesRS.Eof
             C1 = A1(XQ) - (IBL * (A1(XQ) - B1(XQ)))
-            D1 = 10 * FNL(1 + (1125 / (3.1416 * O5rs("CF") * Silencer * DIA)) ^ 1.88)
-            PSWLA(XQ) = C1 + 40 * FNL(Nc / 1000) + 70 * FNL(DIA / 20) + 10 * FNL(O5rs("BW")) - D1
+            D1 = 10 * FNL(1 + (1125 / (3.1416 * OctavesRS("CF") * BW * DIA)) ^ 1.88)
+            PSWLA(XQ) = C1 + 40 * FNL(Nc / 1000) + 70 * FNL(DIA / 20) + 10 * FNL(OctavesRS("BW")) - D1
             'UPPER OCTAVES TRIPLED TO GIVE A BROADISH SPIKE
             If (XQ + 1) / 3 = Int((XQ + 1) / 3) Then
                 Dim AS1 As Double
                 Dim AS2 As Single
-                Dim AS3 As Single
                 ' Three neighbouring bands are summed as powers into one; XQ = 2, 5, … 23 fill
                 ' slots 0 to 7.
                 AS1 = 10 * FNL(10 ^ (PSWLA(XQ) / 10) + 10 ^ (PSWLA(XQ - 1) / 10) + 10 ^ (PSWLA(XQ - 2) / 10))
@@ -263,12 +262,11 @@ Partial Public Class Fan
                 Else
                     AS2 = Int(AS1)
                 End If
-                AS3 = AS2
-                SoundInformationInlet((XQ - 2) / 3) = "   " & Int(Str(AS3))
-                PSWL((XQ - 2) / 3) = Str(AS3)
+                SoundInformationInlet((XQ - 2) / 3) = "   " & Int(Str(AS2))
+                PSWL((XQ - 2) / 3) = Str(AS2)
             End If
             XQ = XQ + 1
-            O5rs.MoveNext()
+            OctavesRS.MoveNext()
         Loop
     End Sub
     Sub FanSelect(DriveLetter As String, FanSelection As Object, ByVal FanInformation(,) As Object)
