@@ -13,55 +13,55 @@ Partial Public Class Fan
         Dim PSinlet1, LowerPS, HPS As Single
         Dim DELTX, DELTY1, DELTY2, AUX1, AUX2, RPMRel, SPLCalc As Single
         Dim SumX As Double
-        Dim SPLXX, sumxx As Single
+        Dim SPLXX As Single
         Nc = NCK 'for pressure reference
         PSfan = PS
         Dim rs As Recordset
         Dim rs200 As Recordset
         rs = GetRecordset("select * from [OCTAVES]")
-        Dim TGglnl As Integer = 1
+        Dim RowNumber As Integer = 1
         rs200 = GetRecordset(String.Format("select distinct RPM from [Elpf_inlet-sound] where [Size] = '{0}' order by RPM asc", Trim(FSIZE)))
         rs200.MoveFirst()
-        Dim rsbpress As Object
+        Dim TableRPM As Object
 
-        Dim Rpm2 As Integer
+        Dim LowerRPM As Integer
 
-        ' Rpm2 keeps the last catalogue speed not above Nc. rsbpress gets the first speed above
-        ' Nc, or the highest speed when none is above.
+        ' LowerRPM keeps the last catalogue speed not above Nc. TableRPM gets the first speed
+        ' above Nc, or the highest speed when none is above.
         While rs200.Eof = False
             If rs200("RPM") > Nc Then
-                rsbpress = rs200("rpm")
+                TableRPM = rs200("rpm")
                 Exit While
             Else
-                Rpm2 = rs200("rpm")
+                LowerRPM = rs200("rpm")
                 rs200.MoveNext()
                 If rs200.Eof = True Then
                     rs200.MovePrevious()
-                    rsbpress = rs200("rpm")
+                    TableRPM = rs200("rpm")
                     Exit While
                 End If
             End If
         End While
 
-        ' The nearer speed wins. When Nc is below every catalogue speed, Rpm2 stays 0 and the
-        ' upper speed is kept.
-        If Nc - Rpm2 < rsbpress - Nc Then
-            If Rpm2 > 0 Then
-                rsbpress = Rpm2
+        ' The nearer speed wins. When Nc is below every catalogue speed, LowerRPM stays 0 and
+        ' the upper speed is kept.
+        If Nc - LowerRPM < TableRPM - Nc Then
+            If LowerRPM > 0 Then
+                TableRPM = LowerRPM
             End If
         End If
 
-        ' Pressure scales with the square of speed and of diameter. For example, PSfan 4, rsbpress
-        ' 1000, Nc 2000 and equal diameters give 4 * 0.25 = 1.
-        PSinlet1 = PSfan * (rsbpress / Nc) ^ 2 * (RefDia3 / DIA) ^ 2
+        ' Pressure scales with the square of speed and of diameter. For example, PSfan 4,
+        ' TableRPM 1000, Nc 2000 and equal diameters give 4 * 0.25 = 1.
+        PSinlet1 = PSfan * (TableRPM / Nc) ^ 2 * (RefDia3 / DIA) ^ 2
 
-        rs200 = GetRecordset("select * from [Elpf_inlet-sound] where [Size] = '" & Trim(FSIZE) & "' and RPM = " & rsbpress & " order by PS asc")
+        rs200 = GetRecordset("select * from [Elpf_inlet-sound] where [Size] = '" & Trim(FSIZE) & "' and RPM = " & TableRPM & " order by PS asc")
 
         While rs200.Eof = False
             If PSinlet1 <= rs200("PS") Then
                 Exit While
             Else
-                TGglnl = TGglnl + 1
+                RowNumber = RowNumber + 1
                 rs200.MoveNext()
                 If rs200.Eof = True Then
                     Exit While
@@ -75,7 +75,7 @@ Partial Public Class Fan
 
         ' Unless the first row already met PSinlet1, step back so this row is the lower bracket
         ' and the next row the upper one.
-        If TGglnl = 1 Then
+        If RowNumber = 1 Then
         Else
             rs200.MovePrevious()
         End If
@@ -95,15 +95,15 @@ Partial Public Class Fan
         Next
 
 
-        Dim BPF As Integer
-        Dim tipspeed As Single
-        Dim FANNOISE As Single
-        BPF = rs200("BLADES")
-        tipspeed = rs200("RPM") * BPF / 60
-        FANNOISE = 10 * FNL(tipspeed / rs200("RPM")) + 20
-        Dim SHDNL As Integer
+        Dim Blades As Integer
+        Dim BladePassFreq As Single
+        Dim BladePassPoint As Single
+        Blades = rs200("BLADES")
+        BladePassFreq = rs200("RPM") * Blades / 60
+        BladePassPoint = 10 * FNL(BladePassFreq / rs200("RPM")) + 20
+        Dim BladePassAdded As Integer
 
-        SHDNL = 0
+        BladePassAdded = 0
         i = 1
         I_MASK = 1
         rs.MoveFirst()
@@ -130,12 +130,12 @@ Partial Public Class Fan
             PS1(i) = SPL(I_MASK) - 40 * FNL(rs200("RPM") / 1000) - 70 * FNL(RefDia3 / 20) - 10 * FNL(rs("BW")) + Window_Correction
             PS2(i) = SPLA(I_MASK) - 40 * FNL(rs200("RPM") / 1000) - 70 * FNL(RefDia3 / 20) - 10 * FNL(rs("BW")) + Window_Correction
 
-            ' Only once, at the first band whose UF exceeds tipspeed, the FANNOISE point is
+            ' Only once, at the first band whose UF exceeds BladePassFreq, the BladePassPoint is
             ' inserted beside the band point in CF order and given the same levels. i advances
             ' twice here, so F1 gains one extra entry.
-            If tipspeed < rs("UF") And SHDNL <> 1 Then
-                If tipspeed < rs("CF") Then
-                    F1(i) = FANNOISE
+            If BladePassFreq < rs("UF") And BladePassAdded <> 1 Then
+                If BladePassFreq < rs("CF") Then
+                    F1(i) = BladePassPoint
                     ' The x axis is 10*FNL(CF/RPM)+20, so catalogue-speed curves and the
                     ' duty-speed bands in F2 are compared on one scale.
                     F1(i + 1) = 10 * FNL(rs("CF") / rs200("RPM")) + 20
@@ -143,12 +143,12 @@ Partial Public Class Fan
                     PS2(i + 1) = PS2(i)
                 Else
                     F1(i) = 10 * FNL(rs("CF") / rs200("RPM")) + 20
-                    F1(i + 1) = FANNOISE
+                    F1(i + 1) = BladePassPoint
                     PS1(i + 1) = PS1(i)
                     PS2(i + 1) = PS2(i)
                 End If
                 i = i + 1
-                SHDNL = 1
+                BladePassAdded = 1
             Else
                 F1(i) = 10 * FNL(rs("CF") / rs200("RPM")) + 20
             End If
@@ -282,13 +282,12 @@ Partial Public Class Fan
                 SumX = 10 * FNL((10 ^ (F3(J) / 10) + 10 ^ (F3(J - 1) / 10) + 10 ^ (F3(J - 2) / 10)))
                 ' Rounds half up, so 84.5 gives 85 and 84.49 gives 84.
                 If SumX - Int(SumX) >= 0.5 Then SPLXX = Int(SumX) + 1 Else SPLXX = Int(SumX)
-                sumxx = SPLXX
 
-                SoundInformationInlet(((J - 2) / 3)) = "   " & Int(Str(sumxx))
+                SoundInformationInlet(((J - 2) / 3)) = "   " & Int(Str(SPLXX))
 
 
                 ''''Put the Sound Data in ModFan............................
-                PSWL(((J - 2) / 3)) = Str(sumxx)
+                PSWL(((J - 2) / 3)) = Str(SPLXX)
             End If
             J = J + 1
             rs.MoveNext()
