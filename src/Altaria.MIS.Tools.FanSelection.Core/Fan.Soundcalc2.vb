@@ -28,33 +28,33 @@ Partial Public Class Fan
         RS2 = Me.GetRecordset("select distinct RPM from [elpf_sound] where [Size] = '" & Trim(CStr(FSIZE)) & "' order by RPM asc")
 
         RS2.MoveFirst()
-        Dim ABSRPM As Object
-        Dim ii As Integer
+        Dim TableRPM As Object
+        Dim LowerRPM As Integer
         While RS2.Eof <> True
             If RS2("RPM") > ModFan.nc Then
-                ABSRPM = RS2("rpm")
+                TableRPM = RS2("rpm")
                 Exit While
             Else 'couldn't find it.
-                ii = RS2("RPM")
+                LowerRPM = RS2("RPM")
                 RS2.MoveNext()
                 If RS2.Eof = True Then
                     RS2.MovePrevious()
-                    ABSRPM = RS2("rpm")
+                    TableRPM = RS2("rpm")
                     Exit While
                 End If
             End If
         End While
-        ' ii stays 0 when the first tested speed is already above nc, so ii > 0 keeps that case on
-        ' the speed above.
-        If ModFan.nc - ii < ABSRPM - ModFan.nc AndAlso ii > 0 Then ABSRPM = ii
+        ' LowerRPM stays 0 when the first tested speed is already above nc, so LowerRPM > 0 keeps
+        ' that case on the speed above.
+        If ModFan.nc - LowerRPM < TableRPM - ModFan.nc AndAlso LowerRPM > 0 Then TableRPM = LowerRPM
         Dim PS_max As Single
-        PS_max = PS * ((ABSRPM / ModFan.nc) ^ 2)
-        PS_max = PS * ((ABSRPM / ModFan.nc) ^ 2) * ((ModFan.RefDia2 / ModFan.dia) ^ 2)
+        PS_max = PS * ((TableRPM / ModFan.nc) ^ 2)
+        PS_max = PS * ((TableRPM / ModFan.nc) ^ 2) * ((ModFan.RefDia2 / ModFan.dia) ^ 2)
 
         ' PS_max is the duty pressure scaled by fan laws to the tested speed and reference
-        ' diameter. For example, PS 2, ABSRPM 1800, nc 1200 and equal diameters give 2 × 1.5² =
+        ' diameter. For example, PS 2, TableRPM 1800, nc 1200 and equal diameters give 2 × 1.5² =
         ' 4.5.
-        RS2 = Me.GetRecordset("select * from [elpf_sound] where [Size] = '" & Trim(CStr(FSIZE)) & "' and RPM = " & ABSRPM & " order by PS asc")
+        RS2 = Me.GetRecordset("select * from [elpf_sound] where [Size] = '" & Trim(CStr(FSIZE)) & "' and RPM = " & TableRPM & " order by PS asc")
         RS2.MoveFirst()
 
         Do Until RS2.EOF

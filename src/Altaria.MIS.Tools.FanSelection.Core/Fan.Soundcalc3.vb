@@ -26,7 +26,7 @@ Partial Public Class Fan
 		Dim rst_OCTAVES As Recordset
 		Dim Sound_Power_Lwa_noise_final As Single
 		Dim GaugeX As Single
-		Dim RPM_Temp As Object
+		Dim TableRPM As Object
 		Dim Q As Integer
 		Dim Sound_Power_Ps_Temp As Single
 		Dim Sound_Power_Ps_minus_one As Single
@@ -58,20 +58,20 @@ Partial Public Class Fan
 		rst_elpf_sound.MoveFirst()
 		Do While Not rst_elpf_sound.Eof
 			If rst_elpf_sound("RPM") > ModFan.Nc Then
-				RPM_Temp = rst_elpf_sound("rpm")
+				TableRPM = rst_elpf_sound("rpm")
 				Exit Do
 			End If
 			rst_elpf_sound.MoveNext()
 			If rst_elpf_sound.Eof Then
 				rst_elpf_sound.MovePrevious()
-				RPM_Temp = rst_elpf_sound("rpm")
+				TableRPM = rst_elpf_sound("rpm")
 				Exit Do
 			End If
 		Loop
 		' Design pressure is scaled by the square of the speed ratio. For example, PS 2 at Nc
 		' 1000 against a tested 1200 RPM gives 2.88.
-		Sound_Power_Ps_minus_one = PSOC * (RPM_Temp / ModFan.Nc) ^ 2
-		rst_elpf_sound = GetRecordset("select * from [elpf_sound] where [Size] = '" & Trim(FSIZE) & "' and RPM = " & RPM_Temp & " order by PS asc")
+		Sound_Power_Ps_minus_one = PSOC * (TableRPM / ModFan.Nc) ^ 2
+		rst_elpf_sound = GetRecordset("select * from [elpf_sound] where [Size] = '" & Trim(FSIZE) & "' and RPM = " & TableRPM & " order by PS asc")
 		rst_elpf_sound.MoveFirst()
 		Do While Not rst_elpf_sound.Eof
 			If Sound_Power_Ps_minus_one <= rst_elpf_sound("PS") Then

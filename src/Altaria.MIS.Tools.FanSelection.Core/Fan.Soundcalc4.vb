@@ -41,7 +41,7 @@ Partial Public Class Fan
         Dim OCTAVES As Altaria.MIS.Tools.FanSelection.Data.[Shared].Recordset
 
         Dim SQL As String
-        Dim BPF As Single
+        Dim OctaveCorrection As Single
         Dim Q As Integer
         Dim PS3 As Single
         Dim PS4 As Single
@@ -79,19 +79,19 @@ Partial Public Class Fan
         Q = 1
         rstemp_rpm = GetRecordset("select distinct RPM from [qf_sound] where [Size] = '" + Trim(FSIZE) + "' order by RPM asc")
         rstemp_rpm.MoveFirst()
-        Dim BCODE As Object
+        Dim TableRPM As Object
 
         ' Picks the first test speed above Nc. If no test speed is higher, it picks the highest
         ' one.
         Do While rstemp_rpm.Eof = False
             If rstemp_rpm("RPM") > ModFan.Nc Then
-                BCODE = rstemp_rpm("rpm")
+                TableRPM = rstemp_rpm("rpm")
                 Exit Do
             Else
                 rstemp_rpm.MoveNext()
                 If rstemp_rpm.Eof = True Then
                     rstemp_rpm.MovePrevious()
-                    BCODE = rstemp_rpm("rpm")
+                    TableRPM = rstemp_rpm("rpm")
                     Exit Do
                 End If
             End If
@@ -99,8 +99,8 @@ Partial Public Class Fan
 
         ' Scales the duty pressure to the chosen test speed and reference diameter, both squared.
         ' Test rows are then compared at equal conditions.
-        PSL = psp * (BCODE / ModFan.Nc) ^ 2 * (Math.Pow(ModFan.RefDia2 / ModFan.DIA, 2))
-        qf_octaves1 = GetRecordset("select * from [qf_sound] where [Size] = '" + Trim(FSIZE) + "' and RPM = " & BCODE & " order by PS asc")
+        PSL = psp * (TableRPM / ModFan.Nc) ^ 2 * (Math.Pow(ModFan.RefDia2 / ModFan.DIA, 2))
+        qf_octaves1 = GetRecordset("select * from [qf_sound] where [Size] = '" + Trim(FSIZE) + "' and RPM = " & TableRPM & " order by PS asc")
         qf_octaves1.MoveFirst()
         ' Q counts rows passed, so Q = 1 means PSL is at or below the first row's PS.
         Do While qf_octaves1.Eof = False
@@ -143,9 +143,9 @@ Partial Public Class Fan
         OCTAVES.MoveFirst()
 
         Do While OCTAVES.Eof = False
-            BPF = (10 * (FNL(1 + ((1125 / (3.1416 * OCTAVES("CF") * INoiseFactor * ModFan.RefDia2)) ^ 1.88))))
-            BladeUF(IOct) = ModFan.SPL(Used) - 40 * FNL(qf_octaves1("RPM") / 1000) - 70 * FNL(ModFan.RefDia2 / 20) - 10 * FNL(OCTAVES("BW")) + BPF 'SPL correction term
-            BladeLF(IOct) = ModFan.SPLA(Used) - 40 * FNL(qf_octaves1("RPM") / 1000) - 70 * FNL(ModFan.RefDia2 / 20) - 10 * FNL(OCTAVES("BW")) + BPF 'SPL correction term
+            OctaveCorrection = (10 * (FNL(1 + ((1125 / (3.1416 * OCTAVES("CF") * INoiseFactor * ModFan.RefDia2)) ^ 1.88))))
+            BladeUF(IOct) = ModFan.SPL(Used) - 40 * FNL(qf_octaves1("RPM") / 1000) - 70 * FNL(ModFan.RefDia2 / 20) - 10 * FNL(OCTAVES("BW")) + OctaveCorrection 'SPL correction term
+            BladeLF(IOct) = ModFan.SPLA(Used) - 40 * FNL(qf_octaves1("RPM") / 1000) - 70 * FNL(ModFan.RefDia2 / 20) - 10 * FNL(OCTAVES("BW")) + OctaveCorrection 'SPL correction term
 
             ' Inserts the blade-pass point into the axis once (C = 1 afterwards), before or after
             ' this band's point. That shifts all later indices by one.

@@ -50,28 +50,28 @@ Partial Public Class Fan
         Table = GetRecordset("select distinct RPM from [QF_inlet-sound] where [Size] = '" & Trim(FSIZE) & "' order by RPM asc")
         Table.MoveFirst()
 
-        Dim RPMM As Object
+        Dim TableRPM As Object
         While Not Table.Eof
             ' Picks the first tabulated speed strictly above Nc, or the highest one if none is
             ' above it.
             If Table("RPM") > Nc Then
-                RPMM = Table("rpm")
+                TableRPM = Table("rpm")
                 Exit While
             Else
                 Table.MoveNext()
                 If Table.Eof Then
                     Table.MovePrevious()
-                    RPMM = Table("rpm")
+                    TableRPM = Table("rpm")
                     Exit While
                 End If
             End If
         End While
 
         ' Scales the working pressure to the reference speed and diameter as speed squared times
-        ' diameter squared; e.g. PS 2, RPMM 2000, Nc 1000, equal diameters gives 8.
-        PQF = PS * (RPMM / Nc) ^ 2 * (RefDia3 / DIA) ^ 2
+        ' diameter squared; e.g. PS 2, TableRPM 2000, Nc 1000, equal diameters gives 8.
+        PQF = PS * (TableRPM / Nc) ^ 2 * (RefDia3 / DIA) ^ 2
 
-        Table = GetRecordset("select * from [QF_inlet-sound] where [Size] = '" & Trim(FSIZE) & "' and RPM = " & RPMM & " order by PS asc")
+        Table = GetRecordset("select * from [QF_inlet-sound] where [Size] = '" & Trim(FSIZE) & "' and RPM = " & TableRPM & " order by PS asc")
 
         Table.MoveFirst()
 

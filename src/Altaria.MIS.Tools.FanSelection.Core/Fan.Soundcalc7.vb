@@ -39,16 +39,16 @@ Partial Public Class Fan
         ' Takes the first tabulated speed above Nc, or the highest one if none is above it. An
         ' exact match still takes the next speed up.
         FanInformation.MoveFirst()
-        Dim FanRPM As Object = Nothing
+        Dim TableRPM As Object = Nothing
         Do While Not FanInformation.Eof
             If FanInformation.Item("RPM") > Nc Then
-                FanRPM = FanInformation.Item("rpm")
+                TableRPM = FanInformation.Item("rpm")
                 Exit Do
             Else
                 FanInformation.MoveNext()
                 If FanInformation.Eof() Then
                     FanInformation.MovePrevious()
-                    FanRPM = FanInformation.Item("rpm")
+                    TableRPM = FanInformation.Item("rpm")
                     Exit Do
                 End If
             End If
@@ -57,9 +57,9 @@ Partial Public Class Fan
         '       Find Power Column in Table
         Dim PSL As Single
         ' Example: PS = 10, table speed 1200, Nc = 1000, equal diameters gives PSL = 14.4.
-        PSL = PowerInfo * (FanRPM / Nc) ^ 2 * (RefDia2 / DIA) ^ 2
+        PSL = PowerInfo * (TableRPM / Nc) ^ 2 * (RefDia2 / DIA) ^ 2
 
-        FanInformation = GetRecordset("select * from [OptilineHE_sound] where [Size] = '" & Trim(FSIZE) & "' and RPM = " & FanRPM & " order by PS asc")
+        FanInformation = GetRecordset("select * from [OptilineHE_sound] where [Size] = '" & Trim(FSIZE) & "' and RPM = " & TableRPM & " order by PS asc")
         FanInformation.MoveFirst()
 
         ' Find the first row with PS >= PSL and step back one, so the two rows read below bracket
@@ -108,8 +108,8 @@ Partial Public Class Fan
         blade_pass_fan = FanInformation.Item("RPM") * Blades / 60
         spl_freq = 10 * FNL(blade_pass_fan / FanInformation.Item("RPM")) + 20
         '-----------------------------------------------------------------------
-        Dim flag34 As Integer
-        flag34 = 0
+        Dim BladePassAdded As Integer
+        BladePassAdded = 0
         J = 1
         i = 1
         OCTAVE.MoveFirst()
@@ -121,7 +121,7 @@ Partial Public Class Fan
             SPL3(J) = SPLA(i) - (40 * FNL(FanInformation.Item("RPM") / 1000)) - (70 * FNL(RefDia2 / 20)) - (10 * FNL(OCTAVE.Item("BW"))) + (oct_tot)
             ' The band holding the blade pass frequency gets one extra point, at most once, with
             ' the same level. Points stay in ascending order, so J ends one past the last point.
-            If blade_pass_fan < OCTAVE.Item("UF") And flag34 <> 1 Then
+            If blade_pass_fan < OCTAVE.Item("UF") And BladePassAdded <> 1 Then
                 If blade_pass_fan < OCTAVE.Item("CF") Then
                     x7(J) = spl_freq
                     x7(J + 1) = (10 * FNL(OCTAVE.Item("CF") / FanInformation.Item("RPM"))) + 20
@@ -134,7 +134,7 @@ Partial Public Class Fan
                     SPL3(J + 1) = SPL3(J)
                 End If
                 J = J + 1
-                flag34 = 1
+                BladePassAdded = 1
             Else
                 x7(J) = (10 * FNL(OCTAVE.Item("CF") / FanInformation.Item("RPM"))) + 20
             End If
@@ -243,7 +243,7 @@ Partial Public Class Fan
         Dim nck2, FN As Single
         Dim oct_tot2 As Single
         Dim n4 As Double
-        Dim n5, n6 As Single
+        Dim n5 As Single
 
         ' Example: PSnext = 10, PSNext2 = 20, PSL = 14 gives 0.4, so each level lies 40% of the
         ' way from SOUND2 towards SPLA3.
@@ -264,9 +264,8 @@ Partial Public Class Fan
                 Else
                     n5 = Int(n4)
                 End If
-                n6 = n5
-                SoundInformationOutlet((k - 2) / 3) = "   " & Int(Str(n6))
-                PSWL(((k - 2) / 3)) = Str(n6)
+                SoundInformationOutlet((k - 2) / 3) = "   " & Int(Str(n5))
+                PSWL(((k - 2) / 3)) = Str(n5)
             End If
             k = k + 1
             OCTAVE.MoveNext()
