@@ -179,7 +179,7 @@ Public MustInherit Class FanCurveTool
             ' The returned static pressure curve uses FanRPM for a single fan. The class RPM
             ' points serve only to find maxStaticPressure.
             Dim systemCurvePoint = CalculateFanCurvePointForStaticPressureAtRpm(inputs.FanRPM, fan, wheelWidthPercentage, inputs.StaticPressure, staticPressureStandard, 1)
-            Dim bhpPoint = CalculateFanCurvePointForBreakHorsePowerAtRpm(inputs.FanRPM, fan, wheelWidthPercentage, inputs.StaticPressure, staticPressureStandard, 1)
+            Dim bhpPoint = CalculateFanCurvePointForBrakeHorsePowerAtRpm(inputs.FanRPM, fan, wheelWidthPercentage, inputs.StaticPressure, staticPressureStandard, 1)
             cfmSps.Add(cfmSpPoint)
             systemCurvePoints.Add(systemCurvePoint)
             bhpPoints.Add(bhpPoint)
@@ -218,7 +218,7 @@ Public MustInherit Class FanCurveTool
     ''' bhpMultiplier is 1.0 at full width and rises as width shrinks. At 80% it is 1.01, cubed
     ''' about 1.030, so BHP is scaled by 0.8 x 1.030, about 0.824.
     ''' </summary>
-    Public Shared Function CalculateFanCurvePointForBreakHorsePowerAtRpm(rpm As Double, fanData As FanData, wheelWidthPercentage As Double, staticPressure As Double, standardStaticPressure As Double, fanQuantity As Integer) As FanCurvePoint
+    Public Shared Function CalculateFanCurvePointForBrakeHorsePowerAtRpm(rpm As Double, fanData As FanData, wheelWidthPercentage As Double, staticPressure As Double, standardStaticPressure As Double, fanQuantity As Integer) As FanCurvePoint
 
         'Get the static pressure delta between calculated and standard static pressure
         Dim staticPressureMultiplier = staticPressure / standardStaticPressure
