@@ -36,7 +36,7 @@ Partial Public Class Fan
 
         psp = ModFan.PS
 
-        Dim qf_octaves1 As Altaria.MIS.Tools.FanSelection.Data.[Shared].Recordset
+        Dim SoundRS As Altaria.MIS.Tools.FanSelection.Data.[Shared].Recordset
 
         Dim OCTAVES As Altaria.MIS.Tools.FanSelection.Data.[Shared].Recordset
 
@@ -100,41 +100,41 @@ Partial Public Class Fan
         ' Scales the duty pressure to the chosen test speed and reference diameter, both squared.
         ' Test rows are then compared at equal conditions.
         PSL = psp * (TableRPM / ModFan.Nc) ^ 2 * (Math.Pow(ModFan.RefDia2 / ModFan.DIA, 2))
-        qf_octaves1 = GetRecordset("select * from [qf_sound] where [Size] = '" + Trim(FSIZE) + "' and RPM = " & TableRPM & " order by PS asc")
-        qf_octaves1.MoveFirst()
+        SoundRS = GetRecordset("select * from [qf_sound] where [Size] = '" + Trim(FSIZE) + "' and RPM = " & TableRPM & " order by PS asc")
+        SoundRS.MoveFirst()
         ' Q counts rows passed, so Q = 1 means PSL is at or below the first row's PS.
-        Do While qf_octaves1.Eof = False
-            If PSL <= qf_octaves1("PS") Then
+        Do While SoundRS.Eof = False
+            If PSL <= SoundRS("PS") Then
                 Exit Do
             Else
                 Q = Q + 1
-                qf_octaves1.MoveNext()
-                If qf_octaves1.Eof = True Then Exit Do
+                SoundRS.MoveNext()
+                If SoundRS.Eof = True Then Exit Do
             End If
         Loop
         ' After the step back, the current row is the lower bracket and the next row the upper
         ' one. Past the last row this gives the last two rows, so at least two rows are needed.
-        If qf_octaves1.Eof = True Then qf_octaves1.MovePrevious()
+        If SoundRS.Eof = True Then SoundRS.MovePrevious()
         If Q <> 1 Then
-            qf_octaves1.MovePrevious()
+            SoundRS.MovePrevious()
         End If
-        PS3 = qf_octaves1("PS")
+        PS3 = SoundRS("PS")
 
         For Q = 1 To 24
             SoundInformation = "SPL" + Trim(Str(Q))
-            ModFan.SPL(Q) = qf_octaves1(SoundInformation)
+            ModFan.SPL(Q) = SoundRS(SoundInformation)
         Next
-        qf_octaves1.MoveNext()
+        SoundRS.MoveNext()
 
-        PS4 = qf_octaves1("PS")
+        PS4 = SoundRS("PS")
         For Q = 1 To 24
             SoundInformation = "SPL" + Trim(Str(Q))
-            ModFan.SPLA(Q) = qf_octaves1(SoundInformation)
+            ModFan.SPLA(Q) = SoundRS(SoundInformation)
         Next
 
-        BLADES = qf_octaves1("BLADES")
-        BladePassFreq = (qf_octaves1("RPM") * BLADES / 60)
-        BF = 10 * (FNL(BladePassFreq / (qf_octaves1("RPM")))) + 20
+        BLADES = SoundRS("BLADES")
+        BladePassFreq = (SoundRS("RPM") * BLADES / 60)
+        BF = 10 * (FNL(BladePassFreq / (SoundRS("RPM")))) + 20
 
         C = 0
 
@@ -144,21 +144,21 @@ Partial Public Class Fan
 
         Do While OCTAVES.Eof = False
             OctaveCorrection = (10 * (FNL(1 + ((1125 / (3.1416 * OCTAVES("CF") * INoiseFactor * ModFan.RefDia2)) ^ 1.88))))
-            BladeUF(IOct) = ModFan.SPL(Used) - 40 * FNL(qf_octaves1("RPM") / 1000) - 70 * FNL(ModFan.RefDia2 / 20) - 10 * FNL(OCTAVES("BW")) + OctaveCorrection 'SPL correction term
-            BladeLF(IOct) = ModFan.SPLA(Used) - 40 * FNL(qf_octaves1("RPM") / 1000) - 70 * FNL(ModFan.RefDia2 / 20) - 10 * FNL(OCTAVES("BW")) + OctaveCorrection 'SPL correction term
+            BladeUF(IOct) = ModFan.SPL(Used) - 40 * FNL(SoundRS("RPM") / 1000) - 70 * FNL(ModFan.RefDia2 / 20) - 10 * FNL(OCTAVES("BW")) + OctaveCorrection 'SPL correction term
+            BladeLF(IOct) = ModFan.SPLA(Used) - 40 * FNL(SoundRS("RPM") / 1000) - 70 * FNL(ModFan.RefDia2 / 20) - 10 * FNL(OCTAVES("BW")) + OctaveCorrection 'SPL correction term
 
             ' Inserts the blade-pass point into the axis once (C = 1 afterwards), before or after
             ' this band's point. That shifts all later indices by one.
             If BladePassFreq < OCTAVES("UF") And C <> 1 Then
                 If BladePassFreq < OCTAVES("CF") Then
                     Y1(IOct) = BF
-                    Y1(IOct + 1) = (10 * (FNL(OCTAVES("CF") / (qf_octaves1("RPM"))))) + 20
+                    Y1(IOct + 1) = (10 * (FNL(OCTAVES("CF") / (SoundRS("RPM"))))) + 20
                     BladeUF(IOct + 1) = BladeUF(IOct)
                     BladeLF(IOct + 1) = BladeLF(IOct)
                     IOct = IOct + 1
                     C = 1
                 Else
-                    Y1(IOct) = (10 * (FNL(OCTAVES("CF") / (qf_octaves1("RPM"))))) + 20
+                    Y1(IOct) = (10 * (FNL(OCTAVES("CF") / (SoundRS("RPM"))))) + 20
                     Y1(IOct + 1) = BF
                     BladeUF(IOct + 1) = BladeUF(IOct)
                     BladeLF(IOct + 1) = BladeLF(IOct)
@@ -166,7 +166,7 @@ Partial Public Class Fan
                     C = 1
                 End If
             Else
-                Y1(IOct) = (10 * (FNL(OCTAVES("CF") / (qf_octaves1("RPM"))))) + 20
+                Y1(IOct) = (10 * (FNL(OCTAVES("CF") / (SoundRS("RPM"))))) + 20
             End If
             IOct = IOct + 1
             Used = Used + 1

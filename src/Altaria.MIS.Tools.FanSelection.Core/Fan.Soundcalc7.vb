@@ -24,7 +24,7 @@ Partial Public Class Fan
         PowerInfo = PS
         '-----------------------------------------------------------------------
 
-        Dim FanInformation As Altaria.MIS.Tools.FanSelection.Data.Shared.Recordset
+        Dim SoundRS As Altaria.MIS.Tools.FanSelection.Data.Shared.Recordset
         Dim OCTAVE As Altaria.MIS.Tools.FanSelection.Data.Shared.Recordset
         OCTAVE = GetRecordset("select * from [OCTAVES]")
 
@@ -35,20 +35,20 @@ Partial Public Class Fan
         '-----------------------------------------------------------------------c
         'Determine Speed of fan
 
-        FanInformation = GetRecordset("select distinct RPM from [OptilineHE_sound] where [Size] = '" & Trim(FSIZE) & "' order by RPM asc")
+        SoundRS = GetRecordset("select distinct RPM from [OptilineHE_sound] where [Size] = '" & Trim(FSIZE) & "' order by RPM asc")
         ' Takes the first tabulated speed above Nc, or the highest one if none is above it. An
         ' exact match still takes the next speed up.
-        FanInformation.MoveFirst()
+        SoundRS.MoveFirst()
         Dim TableRPM As Object = Nothing
-        Do While Not FanInformation.Eof
-            If FanInformation.Item("RPM") > Nc Then
-                TableRPM = FanInformation.Item("rpm")
+        Do While Not SoundRS.Eof
+            If SoundRS.Item("RPM") > Nc Then
+                TableRPM = SoundRS.Item("rpm")
                 Exit Do
             Else
-                FanInformation.MoveNext()
-                If FanInformation.Eof() Then
-                    FanInformation.MovePrevious()
-                    TableRPM = FanInformation.Item("rpm")
+                SoundRS.MoveNext()
+                If SoundRS.Eof() Then
+                    SoundRS.MovePrevious()
+                    TableRPM = SoundRS.Item("rpm")
                     Exit Do
                 End If
             End If
@@ -59,54 +59,54 @@ Partial Public Class Fan
         ' Example: PS = 10, table speed 1200, Nc = 1000, equal diameters gives PSL = 14.4.
         PSL = PowerInfo * (TableRPM / Nc) ^ 2 * (RefDia2 / DIA) ^ 2
 
-        FanInformation = GetRecordset("select * from [OptilineHE_sound] where [Size] = '" & Trim(FSIZE) & "' and RPM = " & TableRPM & " order by PS asc")
-        FanInformation.MoveFirst()
+        SoundRS = GetRecordset("select * from [OptilineHE_sound] where [Size] = '" & Trim(FSIZE) & "' and RPM = " & TableRPM & " order by PS asc")
+        SoundRS.MoveFirst()
 
         ' Find the first row with PS >= PSL and step back one, so the two rows read below bracket
         ' PSL. If PSL is below every row, the first two rows are used; if above every row, the
         ' last two.
-        Do While Not FanInformation.Eof
-            If PSL <= FanInformation.Item("PS") Then
+        Do While Not SoundRS.Eof
+            If PSL <= SoundRS.Item("PS") Then
                 Exit Do
             Else
                 rowj = rowj + 1
-                FanInformation.MoveNext()
-                If FanInformation.Eof() Then
+                SoundRS.MoveNext()
+                If SoundRS.Eof() Then
                     Exit Do
                 End If
             End If
         Loop
 
-        If FanInformation.Eof() Then
-            FanInformation.MovePrevious()
+        If SoundRS.Eof() Then
+            SoundRS.MovePrevious()
         End If
         If rowj <> 1 Then
-            FanInformation.MovePrevious()
+            SoundRS.MovePrevious()
         End If
         Dim PSnext As Single
-        PSnext = FanInformation.Item("PS")
+        PSnext = SoundRS.Item("PS")
         '       SPL Table
         Dim str1 As String
         For J = 1 To 24
             str1 = "SPL" & Trim(Str(J))
-            SPL(J) = FanInformation.Item(str1)
+            SPL(J) = SoundRS.Item(str1)
         Next
         ' This moves to the upper bracketing row, so the size and speed need at least two power
         ' rows.
-        FanInformation.MoveNext()
+        SoundRS.MoveNext()
         Dim PSNext2 As Single
-        PSNext2 = FanInformation.Item("PS")
+        PSNext2 = SoundRS.Item("PS")
         For J = 1 To 24
             str1 = "SPL" & Trim(Str(J))
-            SPLA(J) = FanInformation.Item(str1)
+            SPLA(J) = SoundRS.Item(str1)
         Next
         '-----------------------------------------------------------------------
         Dim Blades As Integer
         Dim blade_pass_fan As Single
         Dim spl_freq As Single
-        Blades = FanInformation.Item("BLADES")
-        blade_pass_fan = FanInformation.Item("RPM") * Blades / 60
-        spl_freq = 10 * FNL(blade_pass_fan / FanInformation.Item("RPM")) + 20
+        Blades = SoundRS.Item("BLADES")
+        blade_pass_fan = SoundRS.Item("RPM") * Blades / 60
+        spl_freq = 10 * FNL(blade_pass_fan / SoundRS.Item("RPM")) + 20
         '-----------------------------------------------------------------------
         Dim BladePassAdded As Integer
         BladePassAdded = 0
@@ -117,18 +117,18 @@ Partial Public Class Fan
             ' Each band's table level is normalised to 1000 rpm, a diameter ratio of 20 and unit
             ' bandwidth; the output loop below reverses this with the actual speed and DIA.
             oct_tot = 10 * FNL(1 + (1125 / (3.1416 * OCTAVE.Item("CF") * BW * RefDia2)) ^ (1.88))
-            SOUND(J) = SPL(i) - (40 * FNL(FanInformation.Item("RPM") / 1000)) - (70 * FNL(RefDia2 / 20)) - (10 * FNL(OCTAVE.Item("BW"))) + oct_tot
-            SPL3(J) = SPLA(i) - (40 * FNL(FanInformation.Item("RPM") / 1000)) - (70 * FNL(RefDia2 / 20)) - (10 * FNL(OCTAVE.Item("BW"))) + (oct_tot)
+            SOUND(J) = SPL(i) - (40 * FNL(SoundRS.Item("RPM") / 1000)) - (70 * FNL(RefDia2 / 20)) - (10 * FNL(OCTAVE.Item("BW"))) + oct_tot
+            SPL3(J) = SPLA(i) - (40 * FNL(SoundRS.Item("RPM") / 1000)) - (70 * FNL(RefDia2 / 20)) - (10 * FNL(OCTAVE.Item("BW"))) + (oct_tot)
             ' The band holding the blade pass frequency gets one extra point, at most once, with
             ' the same level. Points stay in ascending order, so J ends one past the last point.
             If blade_pass_fan < OCTAVE.Item("UF") And BladePassAdded <> 1 Then
                 If blade_pass_fan < OCTAVE.Item("CF") Then
                     x7(J) = spl_freq
-                    x7(J + 1) = (10 * FNL(OCTAVE.Item("CF") / FanInformation.Item("RPM"))) + 20
+                    x7(J + 1) = (10 * FNL(OCTAVE.Item("CF") / SoundRS.Item("RPM"))) + 20
                     SOUND(J + 1) = SOUND(J)
                     SPL3(J + 1) = SPL3(J)
                 Else
-                    x7(J) = (10 * FNL(OCTAVE.Item("CF") / FanInformation.Item("RPM"))) + 20
+                    x7(J) = (10 * FNL(OCTAVE.Item("CF") / SoundRS.Item("RPM"))) + 20
                     x7(J + 1) = spl_freq
                     SOUND(J + 1) = SOUND(J)
                     SPL3(J + 1) = SPL3(J)
@@ -136,7 +136,7 @@ Partial Public Class Fan
                 J = J + 1
                 BladePassAdded = 1
             Else
-                x7(J) = (10 * FNL(OCTAVE.Item("CF") / FanInformation.Item("RPM"))) + 20
+                x7(J) = (10 * FNL(OCTAVE.Item("CF") / SoundRS.Item("RPM"))) + 20
             End If
             J = J + 1
 
